@@ -261,7 +261,7 @@ Partial Public Class Form1
         btnMacros.Size = New Size(78, 25)
         btnMacros.Location = New Point(pnlMacros.Width - btnMacros.Width, 89)
         pnlMacros.Controls.Add(btnMacros)
-        AddHandler btnMacros.Click, AddressOf AbrirEditorMacros
+        AddHandler btnMacros.Click, AddressOf EditarMacros
         chkBanco.Appearance = Appearance.Button
         chkBanco.TextAlign = ContentAlignment.MiddleCenter
         chkBanco.Text = "Shift"
@@ -352,6 +352,7 @@ Partial Public Class Form1
         ' CAT
         AddHandler Cat.FrecuenciaCambio, AddressOf Cat_FrecuenciaCambio
         AddHandler Cat.Desconectado, AddressOf Cat_Desconectado
+        AddHandler PskReporter.Informe, Sub(texto, correcto) AnotarServicio(texto, If(correcto, 1, 2))
         AddHandler cmbBanda.SelectedIndexChanged, AddressOf BandaElegida
         ConectarCat()
 

@@ -24,7 +24,7 @@ Partial Public Class Form1
         cfg.DropDownItems.Add(mnuPuerto)
         cfg.DropDownItems.Add(New Windows.Forms.ToolStripSeparator)
         cfg.DropDownItems.Add(mnuProbarPtt)
-        cfg.DropDownItems.Add(Idioma.Tr("Probar recepcion JTTY (sin radio)"), Nothing, Sub() ProbarRecepcionJtty())
+        cfg.DropDownItems.Add(Idioma.Tr("Probar recepcion JTTY (sin radio)"), Nothing, Sub() ProbarJtty())
         cfg.DropDownItems.Add(New Windows.Forms.ToolStripSeparator)
         cfg.DropDownItems.Add(Idioma.Tr("Radio (CAT)..."), Nothing, Sub() MostrarCat())
 
@@ -46,12 +46,12 @@ Partial Public Class Form1
         AddHandler pend.Click, Sub() SubirPendientes()
         log.DropDownItems.Add(pend)
         log.DropDownItems.Add(New Windows.Forms.ToolStripSeparator)
-        log.DropDownItems.Add(Idioma.Tr("Subir log completo a {0}", "QRZ.com"), Nothing, Sub() SubirCompleto(0))
-        log.DropDownItems.Add(Idioma.Tr("Subir log completo a {0}", "eQSL"), Nothing, Sub() SubirCompleto(1))
-        log.DropDownItems.Add(Idioma.Tr("Subir log completo a {0}", "LoTW"), Nothing, Sub() SubirCompleto(2))
+        log.DropDownItems.Add(Idioma.Tr("Subir log completo a {0}", "QRZ.com"), Nothing, Sub() SubirLogCompleto(Servicios(0)))
+        log.DropDownItems.Add(Idioma.Tr("Subir log completo a {0}", "eQSL"), Nothing, Sub() SubirLogCompleto(Servicios(1)))
+        log.DropDownItems.Add(Idioma.Tr("Subir log completo a {0}", "LoTW"), Nothing, Sub() SubirLogCompleto(Servicios(2)))
         log.DropDownItems.Add(New Windows.Forms.ToolStripSeparator)
-        log.DropDownItems.Add(Idioma.Tr("Log adicional para colores (ya trabajados)..."), Nothing, Sub() ElegirLogExtra())
-        log.DropDownItems.Add(Idioma.Tr("Recargar cty.dat y logs"), Nothing, Sub() CargarCtyDat())
+        log.DropDownItems.Add(Idioma.Tr("Log adicional para colores (ya trabajados)..."), Nothing, Sub() ElegirLogColores())
+        log.DropDownItems.Add(Idioma.Tr("Recargar cty.dat y logs"), Nothing, Sub() RecargarColores())
         log.DropDownItems.Add(New Windows.Forms.ToolStripSeparator)
         log.DropDownItems.Add(Idioma.Tr("Abrir carpeta del log"), Nothing,
                               Sub()
@@ -69,7 +69,7 @@ Partial Public Class Form1
 
         ' Acerca de
         Dim acerca As New Windows.Forms.ToolStripMenuItem(Idioma.Tr("Acerca de"))
-        AddHandler acerca.Click, Sub() MostrarAcerca()
+        AddHandler acerca.Click, Sub() MostrarAcercaDe()
         menuPrincipal.Items.Add(acerca)
 
         ' Idioma: se marca el Idioma.Codigo actual.

@@ -376,7 +376,7 @@ Partial Public Class Form1
                 End If
             End If
         End If
-        Dim mios = lista.Where(Function(d) EsLlamadaInicial(Tokens(d.Texto))).
+        Dim mios = lista.Where(Function(d) Tokens(d.Texto).FirstOrDefault() = Mi AndAlso EsLlamadaInicial(Tokens(d.Texto))).
                    OrderByDescending(Function(d) d.Snr).ToList()
         ' The fallback only applies while calling CQ: three-token messages ending in a grid, from
         ' unknown or not yet worked stations.

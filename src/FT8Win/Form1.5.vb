@@ -246,13 +246,13 @@ Partial Public Class Form1
     ''' <summary>Muestra la ventana de trafico, o la trae al frente si ya esta abierta.</summary>
     Private Sub MostrarTrafico()
         ' A closed window is disposed, so a new one is created instead of reused.
-        If frmTrafico Is Nothing OrElse frmTrafico.IsDisposed Then
-            frmTrafico = New FrmTrafico()
-            frmTrafico.Show(Me)
+        If ventanaTrafico Is Nothing OrElse ventanaTrafico.IsDisposed Then
+            ventanaTrafico = New FrmTrafico()
+            ventanaTrafico.Show(Me)
             Return
         End If
-        If frmTrafico.WindowState = FormWindowState.Minimized Then frmTrafico.WindowState = FormWindowState.Normal
-        frmTrafico.Activate()
+        If ventanaTrafico.WindowState = FormWindowState.Minimized Then ventanaTrafico.WindowState = FormWindowState.Normal
+        ventanaTrafico.Activate()
     End Sub
 
     ''' <summary>Escribe una linea en la lista de mensajes, con marca de bien o de error.</summary>

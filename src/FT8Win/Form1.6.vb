@@ -95,7 +95,9 @@ Partial Public Class Form1
         ' change with ReferenceEquals.
         planActual = New PlanTx() With {.Texto = texto, .Audio = audio,
                                         .DetenerDespues = detenerDespues,
-                                        .Desplazamiento = desplaz}
+                                        .Desplazamiento = desplaz,
+                                        .AudioMsj = n / CDbl(SampleRateTx), .OffsetAudio = 0}
+        planActual.InicioTxSeg.Add(0) : planActual.NombreTx.Add(texto)
         txtMensaje.Text = texto
         Return True
     End Function

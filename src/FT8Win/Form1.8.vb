@@ -12,6 +12,11 @@ Partial Public Class Form1
         Public Audio As Byte()
         Public DetenerDespues As Boolean
         Public Desplazamiento As Integer
+        ' Duracion del audio del mensaje y desde donde se muestra (s), y los tramos con su nombre.
+        Public AudioMsj As Double
+        Public OffsetAudio As Double
+        Public InicioTxSeg As New List(Of Double)
+        Public NombreTx As New List(Of String)
     End Class
 
 

@@ -107,6 +107,14 @@ Public Class BarraNivel
         End Set
     End Property
 
+    ''' <summary>Pico de la salida en TX (0-100): se muestra tal cual llega.</summary>
+    Public WriteOnly Property Pico As Integer
+        Set(value As Integer)
+            nivelMostrado = Math.Max(0, Math.Min(100, value))
+            Invalidate()
+        End Set
+    End Property
+
     Protected Overrides Sub OnPaint(e As PaintEventArgs)
         Dim g = e.Graphics
         Dim r = ClientRectangle

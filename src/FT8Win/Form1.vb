@@ -276,6 +276,7 @@ Partial Public Class Form1
     Private Shared ReadOnly PatronIndicativo As New Regex("^([A-Z0-9]{1,4}/)?[A-Z0-9]{1,3}[0-9][A-Z]{1,4}(/[A-Z0-9]{1,4})?$")
 
     Public Sub New()
+        barraNivel = ctlBarraNivel : cascada = ctlCascada
         InitializeComponent()
     End Sub
 

@@ -143,7 +143,7 @@ Public Module ColaPendientes
 
     Public Sub Agregar(servicio As String, registro As String)
         SyncLock Candado
-            Dim ruta As String = Ruta(servicio)
+            Dim ruta As String = ColaPendientes.Ruta(servicio)
             ' The header is written once, only when the file is first created.
             If Not IO.File.Exists(ruta) Then
                 IO.File.WriteAllText(ruta, Adif.Encabezado(), New System.Text.UTF8Encoding(False))
@@ -154,7 +154,7 @@ Public Module ColaPendientes
 
     Public Function Leer(servicio As String) As List(Of String)
         SyncLock Candado
-            Dim ruta As String = Ruta(servicio)
+            Dim ruta As String = ColaPendientes.Ruta(servicio)
             If Not IO.File.Exists(ruta) Then Return New List(Of String)
             Return Adif.Registros(IO.File.ReadAllText(ruta, System.Text.Encoding.UTF8))
         End SyncLock
@@ -162,7 +162,7 @@ Public Module ColaPendientes
 
     Public Sub Reescribir(servicio As String, registros As List(Of String))
         SyncLock Candado
-            Dim ruta As String = Ruta(servicio)
+            Dim ruta As String = ColaPendientes.Ruta(servicio)
             ' An empty list deletes the file, so Cantidad then reports zero.
             If registros.Count = 0 Then
                 If IO.File.Exists(ruta) Then IO.File.Delete(ruta)
