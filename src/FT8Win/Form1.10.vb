@@ -47,6 +47,12 @@ Partial Public Class Form1
     ''' <summary>Un ciclo de TX de FT8/FT4 termino (hilo de la ventana).</summary>
     Private Sub TerminarTx()
         barraNivel.EsTx = False
+        ' Lo transmitido queda en la lista (amarillo), con la hora del ciclo.
+        If planActual IsNot Nothing Then
+            lstMensajes.Items.Add(New Decodificado With {.EsTx = True, .Ciclo = cicloTx, .Hora = Epoca.AddSeconds(cicloTx * Periodo),
+                                                        .Freq = CSng(numFrecTx.Value), .Texto = planActual.Texto})
+            lstMensajes.TopIndex = Math.Max(0, lstMensajes.Items.Count - 1)
+        End If
         If txArmado Then
             lblTx.ForeColor = SystemColors.ControlText
             lblTx.Text = Idioma.Tr("TX {0}/{1} hecha. Esperando el proximo ciclo...", transmisionesHechas, MaxTransmisiones)

@@ -35,6 +35,15 @@ Public Module ServiciosLog
         End SyncLock
     End Sub
 
+    ''' <summary>
+    ''' Dirección de un servicio según la configuración; vacía vale la de fábrica (Mono guarda vacíos
+    ''' los ajustes que no se leyeron antes de guardar).
+    ''' </summary>
+    Private Function Direccion(ajuste As String) As String
+        Dim v = CStr(My.Settings(ajuste)).Trim()
+        Return If(v <> "", v, CStr(My.Settings.Properties(ajuste).DefaultValue))
+    End Function
+
     ' ----------------------------- QRZ.com -----------------------------
 
     ''' <summary>
@@ -89,10 +98,10 @@ Public Module ServiciosLog
         Dim campos As New Dictionary(Of String, String) From {{"KEY", key}, {"ACTION", accion}}
         If adif IsNot Nothing Then campos("ADIF") = adif
         ' La key no se muestra en el tráfico.
-        Anotar("QRZ", TipoTrafico.Enviado, "POST " & My.Settings.QrzUrl & "  KEY=****  ACTION=" & accion & If(adif Is Nothing, "", "  ADIF=" & adif))
+        Anotar("QRZ", TipoTrafico.Enviado, "POST " & Direccion("QrzUrl") & "  KEY=****  ACTION=" & accion & If(adif Is Nothing, "", "  ADIF=" & adif))
         Dim texto As String
         Try
-            Using resp = Await Cliente.PostAsync(My.Settings.QrzUrl, New FormUrlEncodedContent(campos))
+            Using resp = Await Cliente.PostAsync(Direccion("QrzUrl"), New FormUrlEncodedContent(campos))
                 texto = Await resp.Content.ReadAsStringAsync()
                 Anotar("QRZ", TipoTrafico.Respuesta, CInt(resp.StatusCode) & " " & texto)
                 If Not resp.IsSuccessStatusCode Then
@@ -100,8 +109,9 @@ Public Module ServiciosLog
                     Return r
                 End If
             End Using
-        Catch ex As Exception When TypeOf ex Is HttpRequestException OrElse TypeOf ex Is TaskCanceledException
-            r.Estado = EstadoSubida.ErrorRed
+        Catch ex As Exception
+            ' Sin conexión (o sin respuesta a tiempo) es un error de red; lo demás, un error.
+            If TypeOf ex Is HttpRequestException OrElse TypeOf ex Is TaskCanceledException Then r.Estado = EstadoSubida.ErrorRed
             r.Mensaje = ex.GetBaseException().Message
             Anotar("QRZ", TipoTrafico.Error, r.Mensaje)
             Return r
@@ -159,14 +169,14 @@ Public Module ServiciosLog
     Public Async Function EqslSubirAsync(usuario As String, clave As String, registros As List(Of String)) As Task(Of ResultadoSubida)
         Dim r As New ResultadoSubida With {.Total = registros.Count}
         Dim contenidoAdif = Adif.Encabezado() & String.Join(vbCrLf, registros) & vbCrLf
-        Anotar("eQSL", TipoTrafico.Enviado, "POST " & My.Settings.EqslUrl & "  EQSL_USER=" & usuario & "  EQSL_PSWD=****" & vbCrLf & contenidoAdif)
+        Anotar("eQSL", TipoTrafico.Enviado, "POST " & Direccion("EqslUrl") & "  EQSL_USER=" & usuario & "  EQSL_PSWD=****" & vbCrLf & contenidoAdif)
         Dim texto As String
         Try
             Using contenido As New MultipartFormDataContent()
                 contenido.Add(New StringContent(usuario), "EQSL_USER")
                 contenido.Add(New StringContent(clave), "EQSL_PSWD")
                 contenido.Add(New ByteArrayContent(New Text.UTF8Encoding(False).GetBytes(contenidoAdif)), "Filename", "upload.adi")
-                Using resp = Await Cliente.PostAsync(My.Settings.EqslUrl, contenido)
+                Using resp = Await Cliente.PostAsync(Direccion("EqslUrl"), contenido)
                     texto = Await resp.Content.ReadAsStringAsync()
                     Anotar("eQSL", TipoTrafico.Respuesta, CInt(resp.StatusCode) & " " & texto)
                     If Not resp.IsSuccessStatusCode Then
@@ -176,8 +186,9 @@ Public Module ServiciosLog
                     End If
                 End Using
             End Using
-        Catch ex As Exception When TypeOf ex Is HttpRequestException OrElse TypeOf ex Is TaskCanceledException
-            r.Estado = EstadoSubida.ErrorRed
+        Catch ex As Exception
+            ' Sin conexión (o sin respuesta a tiempo) es un error de red; lo demás, un error.
+            If TypeOf ex Is HttpRequestException OrElse TypeOf ex Is TaskCanceledException Then r.Estado = EstadoSubida.ErrorRed
             r.Mensaje = ex.GetBaseException().Message
             Anotar("eQSL", TipoTrafico.Error, r.Mensaje)
             r.Errores = registros.Count

@@ -43,7 +43,15 @@ Public Module Ejecutor
     Private Function Invocar(objeto As Object, m As MethodInfo) As Exception
         Try
             Dim r = m.Invoke(objeto, Nothing)
-            If TypeOf r Is Task Then DirectCast(r, Task).GetAwaiter().GetResult()
+            ' Una prueba asincrona se espera atendiendo los mensajes de la ventana, por si su
+            ' continuacion vuelve al hilo de la ventana.
+            Dim tarea = TryCast(r, Task)
+            If tarea IsNot Nothing Then
+                Do Until tarea.IsCompleted
+                    Application.DoEvents() : Threading.Thread.Sleep(5)
+                Loop
+                tarea.GetAwaiter().GetResult()
+            End If
             Return Nothing
         Catch ex As TargetInvocationException
             Return ex.InnerException
