@@ -212,7 +212,7 @@ public partial class MainWindow
         c.shortcutFilter = c.MatchesShortcut;
 
         var target = ToUrl(query);
-        bool isSearch = target != query && UrlHelper.Resolve(query) is null && !target.EndsWith(query);
+        bool isSearch = target == SearchEngines.SearchUrl(SearchTemplate, query);
         c.items.Add(new SuggestItem
         {
             Icon = Glyph(isSearch ? "ic_search" : "ic_page"), Title = query, Sub = isSearch ? "Search" : target,
@@ -233,7 +233,7 @@ public partial class MainWindow
             c.Add(Glyph("ic_tab"), "Switch to: " + t.DisplayTitle, t.Url, new TabSuggestClosure { open = t, parent = c }.Activate);
         ShowSuggestList(c.items);
 
-        var engine = SearchEngines.All.FirstOrDefault(en => en.Template == App.Settings.SearchTemplate);
+        var engine = SearchEngines.All.FirstOrDefault(en => en.Template == SearchTemplate);
         if (engine is not null) _ = AddKeywordSuggestionsAsync(engine.SuggestUrl, query, c.items, seq);
     }
 
@@ -566,7 +566,7 @@ public partial class MainWindow
         {
             var shortSel = selection.Length > 24 ? selection[..24] + "…" : selection;
             Item("Copy", () => SetClipboard(selection));
-            Item($"Search for “{shortSel}”", () => NewTab(SearchEngines.SearchUrl(App.Settings.SearchTemplate, selection)));
+            Item($"Search for “{shortSel}”", () => NewTab(SearchEngines.SearchUrl(SearchTemplate, selection)));
             menu.Items.Add(new Separator());
         }
         Item("Back", cwv.GoBack, cwv.CanGoBack);

@@ -15,9 +15,12 @@ namespace DalbeTor.Browser;
 public class TabView : WebView2
 {
     [DllImport("gdi32.dll")] private static extern IntPtr CreateRoundRectRgn(int x1, int y1, int x2, int y2, int w, int h);
+    [DllImport("gdi32.dll")] private static extern IntPtr CreateRectRgn(int x1, int y1, int x2, int y2);
+    [DllImport("gdi32.dll")] private static extern int CombineRgn(IntPtr dest, IntPtr src1, IntPtr src2, int mode);
+    [DllImport("gdi32.dll")] private static extern bool DeleteObject(IntPtr obj);
     [DllImport("user32.dll")] private static extern int SetWindowRgn(IntPtr hWnd, IntPtr hRgn, bool redraw);
 
-    /// <summary>Clips the view's window to its size with corners of <paramref name="radius"/> device pixels.</summary>
+    /// <summary>Clips the view's window so its bottom corners follow the window's, rounded by <paramref name="radius"/>.</summary>
     public void SetRoundedRegion(int radius)
     {
         var hwnd = Handle;
@@ -25,8 +28,12 @@ public class TabView : WebView2
         var scale = PresentationSource.FromVisual(this)?.CompositionTarget?.TransformToDevice.M11 ?? 1.0;
         int w = (int)Math.Ceiling(ActualWidth * scale), h = (int)Math.Ceiling(ActualHeight * scale);
         int d = (int)Math.Round(radius * 2 * scale);
+        var region = CreateRoundRectRgn(0, 0, w + 1, h + 1, d, d);
+        var top = CreateRectRgn(0, 0, w, Math.Max(0, h - d));
+        CombineRgn(region, region, top, 2 /* RGN_OR */);
+        DeleteObject(top);
         // The system owns the region once SetWindowRgn succeeds.
-        SetWindowRgn(hwnd, CreateRoundRectRgn(0, 0, w + 1, h + 1, d, d), true);
+        if (SetWindowRgn(hwnd, region, true) == 0) DeleteObject(region);
     }
 }
 
@@ -48,6 +55,7 @@ public class BrowserTab : INotifyPropertyChanged
     private ImageSource? _favicon;
     private bool _isActive, _isPinned, _isLoading, _isSuspended;
     private string? _failedUrl;
+    private string _startedUrl = "";
 
     public string Url { get => _url; private set => Set(ref _url, value, nameof(Url)); }
     public string Title { get => _title; private set { if (Set(ref _title, value, nameof(Title))) Raise(nameof(DisplayTitle)); } }
@@ -109,14 +117,15 @@ public class BrowserTab : INotifyPropertyChanged
         cwv.NavigationStarting += (_, e) =>
         {
             IsLoading = true;
-            if (!e.Uri.StartsWith("data:", StringComparison.OrdinalIgnoreCase)) _failedUrl = null;
+            // The error page itself loads as about:blank / data:, and keeps the failed address.
+            if (!e.Uri.StartsWith("data:", StringComparison.OrdinalIgnoreCase) && e.Uri != "about:blank") { _failedUrl = null; _startedUrl = e.Uri; }
         };
         cwv.NavigationCompleted += (_, e) =>
         {
             IsLoading = false;
-            if (e.IsSuccess || e.WebErrorStatus == CoreWebView2WebErrorStatus.OperationCanceled) return;
+            if (e.IsSuccess || e.WebErrorStatus == CoreWebView2WebErrorStatus.OperationCanceled || _failedUrl is not null) return;
             if (SuppressNextErrorPage) { SuppressNextErrorPage = false; return; }
-            ShowErrorPage(Url, e.WebErrorStatus);
+            ShowErrorPage(_startedUrl.Length > 0 ? _startedUrl : Url, e.WebErrorStatus);
         };
         cwv.SourceChanged += (_, _) =>
         {
@@ -166,7 +175,8 @@ public class BrowserTab : INotifyPropertyChanged
     public void Navigate(string url)
     {
         if (IsSuspended) _ = ResumeAsync();
-        View.CoreWebView2.Navigate(url);
+        try { View.CoreWebView2.Navigate(url); }
+        catch (ArgumentException) { /* not a URL the engine accepts: the tab stays where it is */ }
     }
 
     /// <summary>Asks the window to close this tab.</summary>
