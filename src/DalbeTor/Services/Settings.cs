@@ -26,6 +26,9 @@ namespace DalbeTor.Services
         public bool FirstRunDone { get; set; }
         public bool UpdateAutoCheck { get; set; } = true;
         public string UpdateLastChecked { get; set; } = "";
+        /// <summary>The Telriro site (account, trending) and the update manifest.</summary>
+        public string TelriroBaseUrl { get; set; } = "https://telriro.example";
+        public string UpdateManifestUrl { get; set; } = "https://telriro.example/seldetec/update.json";
 
         public SettingsSnapshot Snapshot() { var s = new SettingsSnapshot(); Copy(this, s); return s; }
 

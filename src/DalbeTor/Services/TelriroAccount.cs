@@ -20,8 +20,8 @@ namespace DalbeTor.Services
     /// </summary>
     public static class TelriroAccount
     {
-        /// <summary>Site address; the default is the Telriro site.</summary>
-        public static string BaseUrl { get; set; } = "https://telriro.example";
+        /// <summary>Site address, from the settings.</summary>
+        public static string BaseUrl => App.Settings.TelriroBaseUrl;
 
         public static TelriroAccountInfo? Current { get; private set; }
 

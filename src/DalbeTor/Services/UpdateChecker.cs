@@ -20,8 +20,8 @@ namespace DalbeTor.Services
     /// </summary>
     public static class UpdateChecker
     {
-        /// <summary>Manifest address; the default is on the Telriro site.</summary>
-        public static string ManifestUrl { get; set; } = "https://telriro.example/seldetec/update.json";
+        /// <summary>Manifest address, from the settings.</summary>
+        public static string ManifestUrl => App.Settings.UpdateManifestUrl;
 
         private static readonly HttpClient Http = new() { Timeout = TimeSpan.FromMinutes(10) };
 
