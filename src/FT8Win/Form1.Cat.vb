@@ -107,23 +107,23 @@ Partial Public Class Form1
             frm.Controls.Add(cmbModoRadio)
 
             Dim chkSplit As New CheckBox With {.Text = Idioma.Tr("Split (Fake It): mover el VFO para que el audio TX quede entre 1500 y 2000 Hz"),
-                .Checked = s.CatSplit, .AutoSize = True, .Location = New Point(12, 222)}
+                .Checked = s.CatSplit, .AutoSize = False, .Location = New Point(12, 220), .Size = New Size(476, 34)}
             frm.Controls.Add(chkSplit)
 
             frm.Controls.Add(New Label With {.Text = Idioma.Tr("NOTA_CAT"), .AutoSize = False, .ForeColor = Color.DimGray,
-                .Location = New Point(12, 252), .Size = New Size(476, 84)})
-            Dim lblEstado As New Label With {.AutoSize = False, .Location = New Point(12, 340), .Size = New Size(476, 20),
+                .Location = New Point(12, 258), .Size = New Size(476, 84)})
+            Dim lblEstado As New Label With {.AutoSize = False, .Location = New Point(12, 346), .Size = New Size(476, 20),
                 .Text = If(Cat.Conectado, Idioma.Tr("conectado al radio ({0} MHz)", (dialCatHz / 1000000.0).ToString("0.000###", Globalization.CultureInfo.InvariantCulture)),
                            If(s.CatModelo = 0, Idioma.Tr("sin CAT"), Idioma.Tr("error al conectar: {0}", Cat.UltimoError)))}
             frm.Controls.Add(lblEstado)
 
-            Dim btnProbar As New Button With {.Text = Idioma.Tr("Probar"), .Location = New Point(12, 368), .Size = New Size(95, 30)}
-            Dim btnGuardar As New Button With {.Text = Idioma.Tr("Guardar"), .Location = New Point(292, 368), .Size = New Size(95, 30)}
-            Dim btnCancelar As New Button With {.Text = Idioma.Tr("Cancelar"), .Location = New Point(393, 368), .Size = New Size(95, 30),
+            Dim btnProbar As New Button With {.Text = Idioma.Tr("Probar"), .Location = New Point(12, 374), .Size = New Size(95, 30)}
+            Dim btnGuardar As New Button With {.Text = Idioma.Tr("Guardar"), .Location = New Point(292, 374), .Size = New Size(95, 30)}
+            Dim btnCancelar As New Button With {.Text = Idioma.Tr("Cancelar"), .Location = New Point(393, 374), .Size = New Size(95, 30),
                 .DialogResult = DialogResult.Cancel}
             frm.Controls.Add(btnProbar) : frm.Controls.Add(btnGuardar) : frm.Controls.Add(btnCancelar)
             frm.AcceptButton = btnGuardar : frm.CancelButton = btnCancelar
-            frm.ClientSize = New Size(500, 412)
+            frm.ClientSize = New Size(500, 418)
 
             ' La lista de radios sale del rigctld de la carpeta; se rehace al cambiar de carpeta.
             Dim cargarModelos = Sub()
