@@ -41,7 +41,7 @@ Partial Public Class Form1
 
 
     Private Sub CargarColores()
-        Dim ruta = Paises.BuscarArchivo()
+        Dim ruta = Paises.BuscarArchivo(True)
         ' The list of logs is built here, before the task starts, so the background work only
         ' reads it.
         Dim lógs As New List(Of String) From {RutaLog()}
@@ -260,9 +260,9 @@ Partial Public Class Form1
         If TypeOf obj Is String Then
             fondo = Color.Gainsboro
             Dim t = CStr(obj)
-            If t.StartsWith("*** " & MarcaError) Then
+            If t.StartsWith("*** " & MarcaError, StringComparison.Ordinal) Then
                 fondo = Color.MistyRose
-            ElseIf t.StartsWith("*** " & MarcaBien) Then
+            ElseIf t.StartsWith("*** " & MarcaBien, StringComparison.Ordinal) Then
                 fondo = Color.Honeydew
             End If
         Else
@@ -379,9 +379,9 @@ Partial Public Class Form1
         Dim mios = lista.Where(Function(d) Tokens(d.Texto).FirstOrDefault() = Mi AndAlso EsLlamadaInicial(Tokens(d.Texto))).
                    OrderByDescending(Function(d) d.Snr).ToList()
         ' The fallback only applies while calling CQ: three-token messages ending in a grid, from
-        ' unknown or not yet worked stations.
+        ' unknown or not yet worked stations. Another station's CQ is no answer to ours.
         If mios.Count = 0 AndAlso EstamosLlamandoCQ() Then
-            mios = lista.Where(Function(d) Tokens(d.Texto).Length = 3 AndAlso EsGrid(Tokens(d.Texto)(2)) AndAlso
+            mios = lista.Where(Function(d) Tokens(d.Texto).Length = 3 AndAlso EsGrid(Tokens(d.Texto)(2)) AndAlso Tokens(d.Texto)(0) <> "CQ" AndAlso
                                (d.Emisor = "" OrElse Not Trabajados.EstaTrabajado(d.Emisor))).
                    OrderByDescending(Function(d) d.Snr).ToList()
         End If

@@ -347,8 +347,12 @@ Partial Public Class Form1
             If Not IsDisposed AndAlso IsHandleCreated Then
                 BeginInvoke(Sub()
                                 TerminarTx()
-                                ' Mensaje puntual transmitido: se detiene.
-                                If paramOk Then DesarmarTx(Idioma.Tr("Listo"))
+                                ' Mensaje puntual transmitido: se detiene, o con "Seguir con cola" pasa al siguiente.
+                                If paramOk AndAlso chkCola.Checked AndAlso txArmado Then
+                                    FinDeQso()
+                                ElseIf paramOk Then
+                                    DesarmarTx(Idioma.Tr("Listo"))
+                                End If
                             End Sub)
             End If
         End Try

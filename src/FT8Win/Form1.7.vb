@@ -119,7 +119,7 @@ Partial Public Class Form1
         If dxCall <> "" AndAlso (diceMiCall OrElse textoProximo) Then
             ' The report and grid are only taken when the sender is unknown or is the current
             ' station. A third station's grid is never stored as dxGrid.
-            If responderA = "" OrElse responderA = dxCall Then
+            If (responderA = "" OrElse responderA = dxCall) AndAlso (d.Emisor = "" OrElse d.Emisor = dxCall) Then
                 If palabras.Length > 1 Then
                     If Array.IndexOf(palabras, "599") >= 0 OrElse Array.IndexOf(palabras, "5NN") >= 0 Then reporteRecibido = "599"
                     For Each p In palabras

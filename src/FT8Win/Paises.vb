@@ -24,24 +24,24 @@ Public Module Paises
     Private largoMaximo As Integer = 0
 
     ''' <summary>
-    ''' Busca cty.dat junto al programa o en Documentos, lo carga la primera vez y devuelve su
-    ''' ruta ("" si no hay).
+    ''' Busca cty.dat junto al programa o en Documentos, lo carga la primera vez (o de nuevo con
+    ''' recargar) y devuelve su ruta ("" si no hay).
     ''' </summary>
-    Public Function BuscarArchivo() As String
+    Public Function BuscarArchivo(Optional recargar As Boolean = False) As String
         For Each carpeta In {AppDomain.CurrentDomain.BaseDirectory,
                              Environment.GetFolderPath(Environment.SpecialFolder.Personal)}
             Dim ruta = Path.Combine(carpeta, "cty.dat")
             If File.Exists(ruta) Then
-                Cargar(ruta)
+                Cargar(ruta, recargar)
                 Return ruta
             End If
         Next
         Return ""
     End Function
 
-    Private Sub Cargar(ruta As String)
+    Private Sub Cargar(ruta As String, Optional recargar As Boolean = False)
         SyncLock Candado
-            If rutaCargada = ruta Then Return
+            If rutaCargada = ruta AndAlso Not recargar Then Return
             prefijos.Clear() : exactos.Clear() : largoMaximo = 0
             Dim pais As String = Nothing
             For Each linea In File.ReadAllLines(ruta)

@@ -54,11 +54,14 @@ Public Class Form1Tests
     Public Sub UnCicloConUnaLlamadaSeContestaConSuReporte()
         Assert.That(f.Llamar("PrepararTx", "CQ EA1XYZ IN71", False), [Is].True)
         f.Campo("txArmado") = True
+        ' El CQ de otra estacion no contesta al nuestro: el CQ sigue.
+        f.Llamar("PresentarResultadosV2", Ciclo("CQ DL2AB JO62"), 0L, False)
+        Assert.That(Plan(), [Is].EqualTo("CQ EA1XYZ IN71"))
         f.Llamar("PresentarResultadosV2", Ciclo("CQ DL2AB JO62", "EA1XYZ K1ABC FN42"), 0L, False)
         Assert.That(Plan(), [Is].EqualTo("K1ABC EA1XYZ -12"))
         Dim lista = CType(f.Campo("lstMensajes"), ListBox)
         Dim decodificados = lista.Items.OfType(Of Decodificado)().ToList()
-        Assert.That(decodificados.Select(Function(d) d.Emisor), [Is].EqualTo({"DL2AB", "K1ABC"}))
+        Assert.That(decodificados.Select(Function(d) d.Emisor), [Is].EqualTo({"DL2AB", "DL2AB", "K1ABC"}))
         Assert.That(decodificados(0).Pais, [Is].EqualTo("Germany"))
     End Sub
 
@@ -76,6 +79,20 @@ Public Class Form1Tests
         Assert.That(Adif.Campo(registros(0), "CALL"), [Is].EqualTo("K1ABC"))
         Assert.That(Adif.Campo(registros(0), "RST_RCVD"), [Is].EqualTo("-05"))
         Assert.That(Adif.Campo(registros(0), "GRIDSQUARE"), [Is].EqualTo("FN42"))
+    End Sub
+
+    <Test>
+    Public Sub ConColaAlSalirElRR73SeContestaAlQueEspera()
+        CType(f.Campo("chkCola"), CheckBox).Checked = True
+        f.Campo("txArmado") = True
+        f.Llamar("PresentarResultadosV2", Ciclo("EA1XYZ DL2AB JO62", "EA1XYZ F5ABC JN18"), 0L, False)
+        f.Llamar("PresentarResultadosV2", Ciclo("EA1XYZ DL2AB R-10"), 0L, False)
+        Assert.That(Plan(), [Is].EqualTo("DL2AB EA1XYZ RR73"))
+        ' El RR73 sale en un ciclo de 1 s que empieza en el proximo segundo.
+        f.Llamar("TransmitirCiclo", CLng(Math.Ceiling((Date.UtcNow - New Date(1970, 1, 1)).TotalSeconds)), 1.0, 0)
+        Application.DoEvents()
+        Assert.That(Plan(), [Is].EqualTo("F5ABC EA1XYZ -12"))
+        Assert.That(f.Campo("txArmado"), [Is].True)
     End Sub
 End Class
 End Namespace

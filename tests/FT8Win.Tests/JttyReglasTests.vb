@@ -41,11 +41,14 @@ Public Class JttyReglasTests
 
     <Test>
     Public Sub ElPrimeroQueLlamaEsElQsoYLosDemasVanALaCola()
-        Dim llamada = Function(t As String) New Decodificado With {.EsJtty = True, .Texto = t, .Freq = 1500, .Hora = Date.UtcNow}
+        Dim llamada = Function(t As String) New Decodificado With {.EsJtty = True, .Texto = t, .Freq = 1500, .Hora = Date.UtcNow,
+                                                                  .Emisor = CStr(f.Llamar("EmisorJtty", t, False))}
         f.Llamar("RevisarLlamadaJtty", llamada("EA1XYZ DE DL2AB DL2AB K"), "20m")
         f.Llamar("RevisarLlamadaJtty", llamada("EA1XYZ DE K1ABC K1ABC K"), "20m")
         f.Llamar("RevisarLlamadaJtty", llamada("EA1XYZ DE K1ABC K1ABC K"), "20m")
         f.Llamar("RevisarLlamadaJtty", llamada("EA1XYZ DE DL2AB 599 JO62 K"), "20m")
+        ' El grid de una tercera estacion no entra en el QSO.
+        f.Llamar("RevisarLlamadaJtty", llamada("CQ K1ABC K1ABC FN42 K"), "20m")
         Assert.That(f.Campo("dxCall"), [Is].EqualTo("DL2AB"))
         Assert.That(f.Campo("colaJtty"), [Is].EqualTo({"K1ABC"}))
         Assert.That(f.Campo("reporteRecibido"), [Is].EqualTo("599"))
