@@ -77,53 +77,53 @@ Partial Public Class Form1
             Etiqueta(frm, Idioma.Tr("Carpeta de Hamlib (la que tiene rigctld.exe, normalmente 'bin')"), 12, 12)
             Dim txtCarpeta As New TextBox With {.Text = s.CatHamlib, .Location = New Point(12, 32), .Width = 380}
             Dim btnBuscar As New Button With {.Text = Idioma.Tr("Buscar..."), .Location = New Point(398, 30), .Size = New Size(90, 25)}
-            Dim lblHamlib As New Label With {.AutoSize = False, .Location = New Point(12, 60), .Size = New Size(476, 34), .ForeColor = Color.DimGray}
+            Dim lblHamlib As New Label With {.AutoSize = False, .Location = New Point(12, 60), .Size = New Size(476, 48), .ForeColor = Color.DimGray}
             frm.Controls.Add(txtCarpeta) : frm.Controls.Add(btnBuscar) : frm.Controls.Add(lblHamlib)
 
-            Etiqueta(frm, Idioma.Tr("Radio"), 12, 103)
-            Dim cmbRadio As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList, .Location = New Point(130, 100), .Width = 358}
+            Etiqueta(frm, Idioma.Tr("Radio"), 12, 117)
+            Dim cmbRadio As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList, .Location = New Point(130, 114), .Width = 358}
             Dim modelos As New List(Of Integer)
             frm.Controls.Add(cmbRadio)
 
-            Etiqueta(frm, Idioma.Tr("Puerto CAT"), 12, 133)
-            Dim cmbPuerto As New ComboBox With {.Location = New Point(130, 130), .Width = 160, .Text = s.CatPuerto}
+            Etiqueta(frm, Idioma.Tr("Puerto CAT"), 12, 147)
+            Dim cmbPuerto As New ComboBox With {.Location = New Point(130, 144), .Width = 160, .Text = s.CatPuerto}
             cmbPuerto.Items.AddRange(IO.Ports.SerialPort.GetPortNames())
             frm.Controls.Add(cmbPuerto)
-            If cmbPuerto.Items.Count = 0 Then Etiqueta(frm, Idioma.Tr("no hay puertos COM"), 298, 133).ForeColor = Color.DimGray
+            If cmbPuerto.Items.Count = 0 Then Etiqueta(frm, Idioma.Tr("no hay puertos COM"), 298, 147).ForeColor = Color.DimGray
 
-            Etiqueta(frm, Idioma.Tr("Velocidad"), 12, 163)
-            Dim cmbVelocidad As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList, .Location = New Point(130, 160), .Width = 100}
+            Etiqueta(frm, Idioma.Tr("Velocidad"), 12, 177)
+            Dim cmbVelocidad As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList, .Location = New Point(130, 174), .Width = 100}
             cmbVelocidad.Items.AddRange(New Object() {1200, 2400, 4800, 9600, 19200, 38400, 57600, 115200})
             cmbVelocidad.SelectedItem = s.CatVelocidad
             If cmbVelocidad.SelectedIndex < 0 Then cmbVelocidad.SelectedItem = 9600
             frm.Controls.Add(cmbVelocidad)
 
             ' Modo de Hamlib que se pone al conectar ("" = no se toca).
-            Etiqueta(frm, Idioma.Tr("Modo del radio"), 12, 193)
+            Etiqueta(frm, Idioma.Tr("Modo del radio"), 12, 207)
             Dim modosHamlib() As String = {"", "USB", "PKTUSB"}
-            Dim cmbModoRadio As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList, .Location = New Point(130, 190), .Width = 250}
+            Dim cmbModoRadio As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList, .Location = New Point(130, 204), .Width = 250}
             cmbModoRadio.Items.AddRange(New Object() {Idioma.Tr("No cambiar el modo"), "USB", Idioma.Tr("DATA (USB de datos, PKTUSB)")})
             cmbModoRadio.SelectedIndex = Math.Max(0, Array.IndexOf(modosHamlib, s.CatModoRadio))
             frm.Controls.Add(cmbModoRadio)
 
             Dim chkSplit As New CheckBox With {.Text = Idioma.Tr("Split (Fake It): mover el VFO para que el audio TX quede entre 1500 y 2000 Hz"),
-                .Checked = s.CatSplit, .AutoSize = False, .Location = New Point(12, 220), .Size = New Size(476, 34)}
+                .Checked = s.CatSplit, .AutoSize = False, .Location = New Point(12, 234), .Size = New Size(476, 34)}
             frm.Controls.Add(chkSplit)
 
             frm.Controls.Add(New Label With {.Text = Idioma.Tr("NOTA_CAT"), .AutoSize = False, .ForeColor = Color.DimGray,
-                .Location = New Point(12, 258), .Size = New Size(476, 84)})
-            Dim lblEstado As New Label With {.AutoSize = False, .Location = New Point(12, 346), .Size = New Size(476, 20),
+                .Location = New Point(12, 272), .Size = New Size(476, 84)})
+            Dim lblEstado As New Label With {.AutoSize = False, .Location = New Point(12, 360), .Size = New Size(476, 20),
                 .Text = If(Cat.Conectado, Idioma.Tr("conectado al radio ({0} MHz)", (dialCatHz / 1000000.0).ToString("0.000###", Globalization.CultureInfo.InvariantCulture)),
                            If(s.CatModelo = 0, Idioma.Tr("sin CAT"), Idioma.Tr("error al conectar: {0}", Cat.UltimoError)))}
             frm.Controls.Add(lblEstado)
 
-            Dim btnProbar As New Button With {.Text = Idioma.Tr("Probar"), .Location = New Point(12, 374), .Size = New Size(95, 30)}
-            Dim btnGuardar As New Button With {.Text = Idioma.Tr("Guardar"), .Location = New Point(292, 374), .Size = New Size(95, 30)}
-            Dim btnCancelar As New Button With {.Text = Idioma.Tr("Cancelar"), .Location = New Point(393, 374), .Size = New Size(95, 30),
+            Dim btnProbar As New Button With {.Text = Idioma.Tr("Probar"), .Location = New Point(12, 388), .Size = New Size(95, 30)}
+            Dim btnGuardar As New Button With {.Text = Idioma.Tr("Guardar"), .Location = New Point(292, 388), .Size = New Size(95, 30)}
+            Dim btnCancelar As New Button With {.Text = Idioma.Tr("Cancelar"), .Location = New Point(393, 388), .Size = New Size(95, 30),
                 .DialogResult = DialogResult.Cancel}
             frm.Controls.Add(btnProbar) : frm.Controls.Add(btnGuardar) : frm.Controls.Add(btnCancelar)
             frm.AcceptButton = btnGuardar : frm.CancelButton = btnCancelar
-            frm.ClientSize = New Size(500, 418)
+            frm.ClientSize = New Size(500, 432)
 
             ' La lista de radios sale del rigctld de la carpeta; se rehace al cambiar de carpeta.
             Dim cargarModelos = Sub()
