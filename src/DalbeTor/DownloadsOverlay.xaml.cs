@@ -28,10 +28,12 @@ public class DownloadItem : System.ComponentModel.INotifyPropertyChanged
         FilePath = op.ResultFilePath ?? "";
         Op.StateChanged += (_, _) =>
         {
-            // Progress is the only property that raises PropertyChanged, so it is set after IsDone
-            // and State. An interrupted download keeps its last progress.
+            // An interrupted download keeps its last progress. IsDone and State are announced here,
+            // for an interruption as well as a completion.
             if (Op.State == CoreWebView2DownloadState.Completed) { IsDone = true; State = "completed"; Progress = 100; }
             else if (Op.State == CoreWebView2DownloadState.Interrupted) { IsDone = true; State = "interrupted"; }
+            PropertyChanged?.Invoke(this, new(nameof(IsDone)));
+            PropertyChanged?.Invoke(this, new(nameof(State)));
         };
     }
     public void RaiseProgress()

@@ -360,7 +360,7 @@ public partial class MainWindow : Window
             // The swap only happens when the active tab lies past the visible range and at least
             // one unpinned slot exists. It gives up the last visible unpinned slot, so the number
             // of shown tabs stays the same.
-            if (activeIdx >= pinnedCount + visibleUnpinned && activeIdx >= 0 && visibleIdx.Count > pinnedCount)
+            if (activeIdx >= pinnedCount + visibleUnpinned && activeIdx >= 0 && visibleIdx.Count > 0)
             {
                 // Removes the highest visible unpinned index so the active tab takes the place of
                 // the rightmost visible one.
@@ -510,6 +510,10 @@ public partial class MainWindow : Window
         // active tab, so a suspend never applies to the tab being viewed.
         CancelSuspend(tab);
 
+        // The loading overlay and the stop/reload glyph show the newly active tab's state.
+        _loading = tab.IsLoading;
+        LoadingOverlay.Visibility = _loading ? Visibility.Visible : Visibility.Collapsed;
+        ReloadGlyph.Data = (Geometry)FindResource(_loading ? "ic_stop" : "ic_reload");
         UpdateOmnibox();
         UpdateNavState();
         UpdateBookmarkGlyph();
@@ -555,7 +559,7 @@ public partial class MainWindow : Window
             {
                 // An incognito window closes itself once its last tab goes. A normal window opens
                 // a fresh tab instead.
-                if (_incognito) { Close(); return; }
+                if (_incognito) { tab.View.Dispose(); Close(); return; }
                 NewTab(null, true);
             }
         }

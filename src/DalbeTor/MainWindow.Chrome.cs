@@ -777,7 +777,7 @@ public partial class MainWindow
             {
                 BroadcastUpdateAvailable();
                 // Telriro pages already had the broadcast.
-                if (tab is not null && !tab.Url.StartsWith("https://telriro.", StringComparison.OrdinalIgnoreCase))
+                if (tab is not null && !IsTelriroPage(tab))
                     PostToTab(tab, UpdateStatusJson());
             });
         }

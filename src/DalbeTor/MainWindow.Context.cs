@@ -138,10 +138,12 @@ public partial class MainWindow : Window
                 var mi = new MONITORINFO { cbSize = System.Runtime.InteropServices.Marshal.SizeOf<MONITORINFO>() };
                 if (GetMonitorInfo(hMon, ref mi))
                 {
-                    x = mi.rcWork.Left;
-                    y = mi.rcWork.Top;
-                    w = mi.rcWork.Right - mi.rcWork.Left;
-                    h = mi.rcWork.Bottom - mi.rcWork.Top;
+                    // The monitor's work area is in physical pixels; the window's bounds are in DIPs.
+                    var dpi = VisualTreeHelper.GetDpi(this);
+                    x = mi.rcWork.Left / dpi.DpiScaleX;
+                    y = mi.rcWork.Top / dpi.DpiScaleY;
+                    w = (mi.rcWork.Right - mi.rcWork.Left) / dpi.DpiScaleX;
+                    h = (mi.rcWork.Bottom - mi.rcWork.Top) / dpi.DpiScaleY;
                 }
             }
         }
@@ -171,11 +173,12 @@ public partial class MainWindow : Window
         if (WindowState == WindowState.Minimized) return;
         try
         {
-            // Values are truncated to ints; while maximized, the current bounds are saved along
+            // Values are truncated to ints; while maximized, the restore bounds are saved along
             // with the max flag.
+            var b = WindowState == WindowState.Maximized ? RestoreBounds : new Rect(Left, Top, Width, Height);
             File.WriteAllText(WindowGeometryFile, System.Text.Json.JsonSerializer.Serialize(new
             {
-                x = (int)Left, y = (int)Top, w = (int)Width, h = (int)Height,
+                x = (int)b.Left, y = (int)b.Top, w = (int)b.Width, h = (int)b.Height,
                 max = WindowState == WindowState.Maximized
             }));
         }

@@ -121,12 +121,7 @@ public partial class MainWindow
         }
     }
 
-    private static bool IsTelriroPage(Browser.BrowserTab tab)
-    {
-        var url = tab.Url ?? "";
-        return url.StartsWith("https://telriro.", StringComparison.OrdinalIgnoreCase)
-            || url.StartsWith("telriro://", StringComparison.OrdinalIgnoreCase);
-    }
+    private static bool IsTelriroPage(Browser.BrowserTab tab) => UrlHelper.IsTelriroUrl(tab.Url);
 
     // ---------- Telriro account (SSO cookie read/clear) ----------
     // Logs whether the dravavia_sso_token cookie can be read via CookieManager. Changes nothing.
@@ -253,7 +248,7 @@ public partial class MainWindow
     private void BroadcastToPages(string json)
     {
         foreach (var t in _tabs)
-            if (t.Url.StartsWith("https://telriro.", StringComparison.OrdinalIgnoreCase))
+            if (IsTelriroPage(t))
                 PostToTab(t, json);
     }
 

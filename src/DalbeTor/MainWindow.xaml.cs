@@ -37,8 +37,10 @@ public partial class MainWindow : Window
         }
         catch { }
 
+        // The loading overlay and the stop/reload glyph follow the active tab only.
         cwv.NavigationStarting += (_, _) => Dispatcher.Invoke(() =>
         {
+            if (tab != _activeTab) return;
             _loading = true;
             LoadingOverlay.Visibility = Visibility.Visible;
             ReloadGlyph.Data = (System.Windows.Media.Geometry)FindResource("ic_stop");
@@ -68,9 +70,12 @@ public partial class MainWindow : Window
         {
             await Dispatcher.InvokeAsync(() =>
             {
-                _loading = false;
-                LoadingOverlay.Visibility = Visibility.Collapsed;
-                ReloadGlyph.Data = (System.Windows.Media.Geometry)FindResource("ic_reload");
+                if (tab == _activeTab)
+                {
+                    _loading = false;
+                    LoadingOverlay.Visibility = Visibility.Collapsed;
+                    ReloadGlyph.Data = (System.Windows.Media.Geometry)FindResource("ic_reload");
+                }
                 UpdateNavState();
                 if (e.IsSuccess)
                 {
@@ -113,8 +118,9 @@ public partial class MainWindow : Window
         };
 
         // Per-site permission memory for camera/mic/location/notifications:
-        // remembered answers apply silently; first time, remember an allow so
-        // it won't ask again.
+        // remembered answers apply silently; the first time, ask the user and
+        // remember the answer so it won't ask again. A page without a host is
+        // left to WebView2, which asks the user itself.
         cwv.PermissionRequested += (_, e) =>
         {
             var host = "";
@@ -125,10 +131,17 @@ public partial class MainWindow : Window
                 var saved = Store.GetPermission(kind, host);
                 if (saved == "allow") { e.State = CoreWebView2PermissionState.Allow; return; }
                 if (saved == "deny")  { e.State = CoreWebView2PermissionState.Deny;  return; }
-                e.State = CoreWebView2PermissionState.Allow;
-                Store.SetPermission(kind, host, "allow");
+                var deferral = e.GetDeferral();
+                Dispatcher.BeginInvoke(() =>
+                {
+                    var allow = MessageBox.Show(this, $"Allow {host} to use: {kind}?", "Seldetec",
+                        MessageBoxButton.YesNo, MessageBoxImage.Question) == MessageBoxResult.Yes;
+                    e.State = allow ? CoreWebView2PermissionState.Allow : CoreWebView2PermissionState.Deny;
+                    Store.SetPermission(kind, host, allow ? "allow" : "deny");
+                    deferral.Complete();
+                });
             }
-            else e.State = CoreWebView2PermissionState.Allow;
+            else e.State = CoreWebView2PermissionState.Default;
         };
 
         cwv.ContainsFullScreenElementChanged += (_, _) => Dispatcher.Invoke(() =>

@@ -55,6 +55,16 @@ public class UrlHelperTests
         if (resolved is not null && !newTab && !incognito)
             Assert.Equal("niguro://" + resolved[22..^5] + "/", UrlHelper.InternalDisplay(url));
     }
+
+    // The account broadcast goes to the Telriro pages and site only (www host included), never to a
+    // foreign host that begins with "telriro.", and a tab with no URL yet is simply passed over.
+    [Theory]
+    [InlineData("https://telriro.pages/settings.html", true)]
+    [InlineData("https://www.telriro.example/account/", true)]
+    [InlineData("https://telriro.evil.example/", false)]
+    [InlineData(null, false)]
+    public void OnlyTelriroPagesAndSiteAreTelriro(string? url, bool telriro)
+        => Assert.Equal(telriro, UrlHelper.IsTelriroUrl(url));
 }
 
 public class NepaliDateTests

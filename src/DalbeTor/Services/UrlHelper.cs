@@ -33,6 +33,19 @@ namespace DalbeTor.Services
 
         public static bool IsNewTab(string? url) => PageName(url) == "newtab";
 
+        /// <summary>
+        /// True for the Telriro pages (https://telriro.pages, https://telriro.newtab, telriro://) and the Telriro
+        /// site (the host of TelriroBaseUrl and its www. host); a foreign host such as telriro.other.com is not.
+        /// </summary>
+        public static bool IsTelriroUrl(string? url)
+        {
+            if (url is null) return false;
+            if (url.StartsWith("telriro://", StringComparison.OrdinalIgnoreCase)) return true;
+            if (!Uri.TryCreate(url, UriKind.Absolute, out var u) || u.Scheme != Uri.UriSchemeHttps) return false;
+            var site = Uri.TryCreate(App.Settings.TelriroBaseUrl, UriKind.Absolute, out var b) ? b.Host : "";
+            return u.Host is "telriro.pages" or "telriro.newtab" || (site != "" && (u.Host == site || u.Host == "www." + site));
+        }
+
         public static bool IsIncognito(string? url) => PageName(url) == "incognito";
 
         /// <summary>The address shown for an internal page (niguro://settings/), null for any other URL.</summary>
