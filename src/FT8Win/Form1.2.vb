@@ -484,7 +484,8 @@ Partial Public Class Form1
             s.SeguirCola = chkCola.Checked
             s.PskReporter = mnuPsk.Checked
             s.Save()
-        Catch
+        Catch ex As Exception
+            MessageBox.Show(Idioma.Tr("No se pudo guardar la configuracion: {0}", ex.Message))
         End Try
     End Sub
 

@@ -29,11 +29,12 @@ Partial Public Class Form1
         ElseIf t(0) = yo Then
             Dim desde = t(1)
             Dim pasa = If(t.Length >= 3, t(2), "")
-            ' A new correspondent clears the grid and the received report so values from the
-            ' previous station are not carried into its log entry.
+            ' A new correspondent clears the grid and both reports so values from the previous
+            ' station are not sent to it or carried into its log entry.
             If dxCall <> desde Then
                 dxCall = desde
                 dxGrid = ""
+                reporteEnviado = ""
                 reporteRecibido = ""
             End If
             If pasa = "" OrElse EsGrid(pasa) Then
@@ -487,14 +488,17 @@ Partial Public Class Form1
     Private Sub Ptt(encendido As Boolean)
         Try
             If lineaPtt = 3 Then
-                Cat.PonerPtt(encendido) : Return
+                If Not Cat.PonerPtt(encendido) Then Throw New InvalidOperationException(If(Cat.Conectado, Cat.UltimoError, Idioma.Tr("PTT_CAT_SIN_RADIO")))
+                Return
             End If
             If puertoPtt Is Nothing OrElse Not puertoPtt.IsOpen Then Return
             ' lineaPtt 0 keys RTS only, 1 keys DTR only, and any other serial value keys both. 3
             ' goes through CAT instead.
             puertoPtt.RtsEnable = encendido AndAlso lineaPtt <> 1
             puertoPtt.DtrEnable = encendido AndAlso lineaPtt <> 0
-        Catch
+        Catch ex As Exception
+            ' The operator is told that the radio may not have switched; this may run on the TX thread.
+            If Not IsDisposed AndAlso IsHandleCreated Then BeginInvoke(Sub() AnotarServicio("PTT: " & Idioma.Tr("error: {0}", ex.Message), 2))
         End Try
     End Sub
 
@@ -548,7 +552,7 @@ Partial Public Class Form1
         ElseIf t.Length >= 3 AndAlso t(1) = MiCall Then
             ' El primer token dice con quien es el QSO; el ultimo confirma el
             ' avance de la secuencia: reporte, reporte en R o cierre.
-            If t(0) <> dxCall Then dxCall = t(0) : dxGrid = "" : reporteRecibido = ""
+            If t(0) <> dxCall Then dxCall = t(0) : dxGrid = "" : reporteEnviado = "" : reporteRecibido = ""
             Dim ultimo = t(t.Length - 1)
             If EsReporte(ultimo) Then reporteEnviado = ultimo
             ' An "R" report stores only the report part, without the R.

@@ -472,7 +472,7 @@ Partial Public Class Form1
         ' The signal is followed by a gap of hueco samples of noise only.
         Dim mezcla(senal.Length + 2 * hueco - 1) As Short
         For i = 0 To mezcla.Length - 1
-            Dim ruido = (azar.NextDouble() + azar.NextDouble() + azar.NextDouble() - MaxInicioTardeFT8) * 3000.0
+            Dim ruido = (azar.NextDouble() + azar.NextDouble() + azar.NextDouble() - 1.5) * 3000.0
             Dim senalIns As Double = 0
             If i >= hueco AndAlso i < hueco + senal.Length Then senalIns = senal(i - hueco) * 3000.0F
             ' Values are clamped to ±32000 before CShort, which would throw beyond the Short

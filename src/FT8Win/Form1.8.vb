@@ -133,16 +133,22 @@ Partial Public Class Form1
                                                               lblTx.Text = t
                                                           End If
                                                       End Sub)
-                Dim r As ResultadoSubida = Await SubirAServicio(servicio, registros, siguen, avance)
-                ' The queue becomes exactly what was handed back as still pending. Failures that
-                ' were not marked retryable leave the queue.
-                ColaPendientes.Reescribir(servicio, siguen)
-                ' Automatic runs only log when something went up or the credentials were rejected.
-                If Not automatico OrElse r.Subidos + r.Duplicados > 0 OrElse r.Estado = EstadoSubida.ErrorAutorizacion Then
-                    AnotarServicio(Idioma.Tr("{0}: pendientes -> subidos {1}, ya estaban {2}, siguen pendientes {3}", servicio, r.Subidos, r.Duplicados, siguen.Count) &
-                                   If(r.Estado = EstadoSubida.ErrorAutorizacion OrElse r.Estado = EstadoSubida.Error, "  (" & r.Resumen() & ")", ""),
-                                   If(siguen.Count > 0 OrElse r.Estado = EstadoSubida.ErrorAutorizacion OrElse r.Estado = EstadoSubida.Error, 2, 1))
-                End If
+                ' An upload that throws leaves this service's queue as it was, and the next services
+                ' are still tried.
+                Try
+                    Dim r As ResultadoSubida = Await SubirAServicio(servicio, registros, siguen, avance)
+                    ' The queue becomes exactly what was handed back as still pending. Failures that
+                    ' were not marked retryable leave the queue.
+                    ColaPendientes.Reescribir(servicio, siguen)
+                    ' Automatic runs only log when something went up or the credentials were rejected.
+                    If Not automatico OrElse r.Subidos + r.Duplicados > 0 OrElse r.Estado = EstadoSubida.ErrorAutorizacion Then
+                        AnotarServicio(Idioma.Tr("{0}: pendientes -> subidos {1}, ya estaban {2}, siguen pendientes {3}", servicio, r.Subidos, r.Duplicados, siguen.Count) &
+                                       If(r.Estado = EstadoSubida.ErrorAutorizacion OrElse r.Estado = EstadoSubida.Error, "  (" & r.Resumen() & ")", ""),
+                                       If(siguen.Count > 0 OrElse r.Estado = EstadoSubida.ErrorAutorizacion OrElse r.Estado = EstadoSubida.Error, 2, 1))
+                    End If
+                Catch ex As Exception
+                    AnotarServicio(servicio & ": " & Idioma.Tr("error: {0} (queda pendiente)", ex.Message), 2)
+                End Try
             Next
         Finally
             ' The flag is cleared even if an upload throws, so later runs are not blocked.

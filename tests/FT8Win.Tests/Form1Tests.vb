@@ -54,15 +54,20 @@ Public Class Form1Tests
     Public Sub UnCicloConUnaLlamadaSeContestaConSuReporte()
         Assert.That(f.Llamar("PrepararTx", "CQ EA1XYZ IN71", False), [Is].True)
         f.Campo("txArmado") = True
-        ' El CQ de otra estacion no contesta al nuestro: el CQ sigue.
-        f.Llamar("PresentarResultadosV2", Ciclo("CQ DL2AB JO62"), 0L, False)
+        ' El CQ de otra estacion, o una llamada entre otras dos, no contesta al nuestro: el CQ sigue.
+        f.Llamar("PresentarResultadosV2", Ciclo("CQ DL2AB JO62", "K1ABC F5ABC JN18"), 0L, False)
         Assert.That(Plan(), [Is].EqualTo("CQ EA1XYZ IN71"))
         f.Llamar("PresentarResultadosV2", Ciclo("CQ DL2AB JO62", "EA1XYZ K1ABC FN42"), 0L, False)
         Assert.That(Plan(), [Is].EqualTo("K1ABC EA1XYZ -12"))
         Dim lista = CType(f.Campo("lstMensajes"), ListBox)
         Dim decodificados = lista.Items.OfType(Of Decodificado)().ToList()
-        Assert.That(decodificados.Select(Function(d) d.Emisor), [Is].EqualTo({"DL2AB", "DL2AB", "K1ABC"}))
+        Assert.That(decodificados.Select(Function(d) d.Emisor), [Is].EqualTo({"DL2AB", "F5ABC", "DL2AB", "K1ABC"}))
         Assert.That(decodificados(0).Pais, [Is].EqualTo("Germany"))
+        ' Otra estacion llama con su reporte: el nuestro es el de su senal, no el que se dio a K1ABC.
+        Dim otro = Ciclo("EA1XYZ F5ABC -05")
+        otro(0).Snr = -3
+        f.Llamar("PresentarResultadosV2", otro, 0L, False)
+        Assert.That(Plan(), [Is].EqualTo("F5ABC EA1XYZ R-03"))
     End Sub
 
     <Test>
