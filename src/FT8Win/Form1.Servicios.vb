@@ -1,3 +1,5 @@
+Imports System.IO
+
 Namespace FT8Win
 Partial Public Class Form1
     Inherits Form
@@ -147,6 +149,38 @@ Partial Public Class Form1
             My.Settings.LotwHasta = If(dtpHasta.Checked, dtpHasta.Value.ToString("yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture), "")
             My.Settings.Save()
         End Using
+    End Sub
+
+    Private Async Sub SubirLogCompleto(servicio As String)
+        If Not ServicioConfigurado(servicio) Then
+            MessageBox.Show(Idioma.Tr("Primero configura {0} en Configurar > Servicios de log.", servicio),
+                            NombrePrograma)
+            Return
+        End If
+        Dim ruta = RutaLog()
+        If Not File.Exists(ruta) Then
+            MessageBox.Show(Idioma.Tr("Todavia no hay QSOs en el log."), NombrePrograma)
+            Return
+        End If
+        Dim registros = Adif.Registros(File.ReadAllText(ruta))
+        ' Declining returns before anything is sent.
+        If MessageBox.Show(Idioma.Tr("CONFIRMAR_LOG_COMPLETO", registros.Count, servicio),
+                           NombrePrograma, MessageBoxButtons.YesNo, MessageBoxIcon.Question) <> DialogResult.Yes Then Return
+        AnotarServicio(servicio & ": " & Idioma.Tr("subiendo el log completo ({0} QSOs)...", registros.Count), 0)
+        ' Progress is created here on the UI thread so its callbacks run on that thread.
+        Dim progreso As New Progress(Of String)(AddressOf MostrarProgresoSubida)
+        Dim r = Await SubirAServicio(servicio, registros, Nothing, progreso)
+        Dim resumen = Idioma.Tr("{0}: log completo -> subidos {1}, ya estaban {2}, errores {3}",
+                                servicio, r.Subidos, r.Duplicados, r.Errores)
+        ' The second argument is 2 when anything failed, otherwise 1.
+        AnotarServicio(resumen, If(r.Errores > 0 OrElse r.Estado = EstadoSubida.ErrorAutorizacion OrElse
+                                   r.Estado = EstadoSubida.ErrorRed, 2, 1))
+        ' A dialog appears only for authorization or network failures, or when nothing was
+        ' uploaded; partial errors are just logged.
+        If r.Estado = EstadoSubida.ErrorAutorizacion OrElse r.Estado = EstadoSubida.ErrorRed OrElse
+           (r.Estado = EstadoSubida.Error AndAlso r.Subidos = 0) Then
+            MessageBox.Show(resumen & vbCrLf & vbCrLf & r.Resumen(), NombrePrograma)
+        End If
     End Sub
 
 End Class
