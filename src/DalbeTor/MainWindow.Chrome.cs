@@ -22,10 +22,10 @@ namespace DalbeTor;
 public partial class MainWindow
 {
     /// <summary>State of one selection lookup, shared by its maps and BS-date actions.</summary>
-    private sealed class ba
+    private sealed class LookupClosure
     {
-        public MainWindow mg = null!;
-        public Match bsM = Match.Empty;
+        public MainWindow window = null!;
+        public Match bsMatch = Match.Empty;
         public System.Windows.Point anchor;
     }
 
@@ -598,7 +598,7 @@ public partial class MainWindow
         }
         catch { }
         var z = tab.View.ZoomFactor;
-        var state = new ba { mg = this, anchor = new System.Windows.Point((pageX - sx) * z, (pageY - sy) * z) };
+        var state = new LookupClosure { window = this, anchor = new System.Windows.Point((pageX - sx) * z, (pageY - sy) * z) };
         var chips = new List<(string Label, Action? Act)>();
 
         var phone = _phoneRx.Match(text);
@@ -626,7 +626,7 @@ public partial class MainWindow
             && int.TryParse(bs.Groups[3].Value, out var bd) && NepaliDate.InRange(by) && bm is >= 1 and <= 12 && bd is >= 1 and <= 32)
         {
             var ad = NepaliDate.BsToAd(by, bm, bd);
-            state.bsM = bs;
+            state.bsMatch = bs;
             var conv = new BsConvertClosure { adStr = $"{ad.Year:D4}-{ad.Month:D2}-{ad.Day:D2}", parent = state };
             chips.Add(($"BS {bs.Value} → AD", conv.Convert));
         }

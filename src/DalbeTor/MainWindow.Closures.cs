@@ -35,11 +35,11 @@ public partial class MainWindow : Window
 
         public string lng;
 
-        public ba parent;
+        public LookupClosure parent;
 
         internal void OpenMaps()
         {
-            parent.mg.NewTab("https://maps.google.com/?q=" + lat + "," + lng);
+            parent.window.NewTab("https://maps.google.com/?q=" + lat + "," + lng);
         }
     }
 
@@ -47,11 +47,11 @@ public partial class MainWindow : Window
     {
         public string adStr;
 
-        public ba parent;
+        public LookupClosure parent;
 
         internal void Convert()
         {
-            parent.mg.ConvertBsWithPopup(parent.bsM.Value, adStr, parent.anchor);
+            parent.window.ConvertBsWithPopup(parent.bsMatch.Value, adStr, parent.anchor);
         }
     }
 
