@@ -166,7 +166,7 @@ Partial Public Class Form1
                 frm.Controls.Add(New Label() With {.Text = If(i >= 8, "Shift+", "") & "F" & (i Mod 8 + 1),
                     .AutoSize = True, .Location = New Point(12, c + 3)})
                 txtNombre(i) = New TextBox() With {.Text = macroNombre(i),
-                    .MaxLength = 7, .Location = New Point(90, c), .Width = MaxLetrasJtty}
+                    .MaxLength = 7, .Location = New Point(90, c), .Width = 80}
                 txtTexto(i) = New TextBox() With {.Text = macroTexto(i), .MaxLength = 100,
                     .Location = New Point(180, c), .Width = 326,
                     .CharacterCasing = CharacterCasing.Upper, .Font = New Font("Consolas", 9.5F)}

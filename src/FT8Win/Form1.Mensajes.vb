@@ -427,9 +427,8 @@ Partial Public Class Form1
             ' Every entry has at least two tokens, because ActualizarCola only adds those.
             Dim indicativo = Tokens(d.Texto)(1)
             If indicativo = anterior OrElse d.Ciclo < ahora - 4 Then Continue For
-            ' The station logged last is not taken again until MinutosReintento minutes have
-            ' passed.
-            If indicativo = ultimoRegistrado AndAlso (Date.UtcNow - horaUltimoRegistro).TotalMinutes < MinutosReintento Then Continue For
+            ' The station logged last is not taken again until 10 minutes have passed.
+            If indicativo = ultimoRegistrado AndAlso (Date.UtcNow - horaUltimoRegistro).TotalMinutes < 10 Then Continue For
             espera.Add(d)
         Next
         ' We prefer the most recent cycle, and within the same cycle the strongest signal.

@@ -30,14 +30,14 @@ Partial Public Class Form1
         btnEscuchar.Size = New Size(95, 27)
         btnEscuchar.Location = New Point(x, 8)
         barraTop.Controls.Add(btnEscuchar)
-        x = btnEscuchar.Right + MinutosReintento
-        barraNivel.Location = New Point(x, MinutosReintento)
+        x = btnEscuchar.Right + 10
+        barraNivel.Location = New Point(x, 10)
         barraNivel.Size = New Size(150, 22)
         barraTop.Controls.Add(barraNivel)
         x = barraNivel.Right + 22
         x = Etiqueta(barraTop, Idioma.Tr("Modo"), x, 13).Right + 4
         cmbModo.DropDownStyle = ComboBoxStyle.DropDownList
-        cmbModo.Location = New Point(x, MinutosReintento)
+        cmbModo.Location = New Point(x, 10)
         cmbModo.Width = 64
         cmbModo.Items.AddRange({"FT8", "FT4", "JTTY"})
         cmbModo.SelectedIndex = 0
@@ -45,13 +45,13 @@ Partial Public Class Form1
         x = cmbModo.Right + 18
         x = Etiqueta(barraTop, Idioma.Tr("Banda"), x, 13).Right + 4
         cmbBanda.DropDownStyle = ComboBoxStyle.DropDownList
-        cmbBanda.Location = New Point(x, MinutosReintento)
+        cmbBanda.Location = New Point(x, 10)
         cmbBanda.Width = 128
         LlenarBandas()
         barraTop.Controls.Add(cmbBanda)
         x = cmbBanda.Right + 8
         x = Etiqueta(barraTop, Idioma.Tr("u otra:"), x, 13).Right + 2
-        txtDialOtra.Location = New Point(x, MinutosReintento)
+        txtDialOtra.Location = New Point(x, 10)
         txtDialOtra.Width = 70
         barraTop.Controls.Add(txtDialOtra)
         ayudaCat.SetToolTip(txtDialOtra, Idioma.Tr("Otra frecuencia de dial en MHz (ej. 14.080). Si esta vacia se usa la de la lista."))
@@ -70,7 +70,7 @@ Partial Public Class Form1
         lblReloj.Anchor = AnchorStyles.Top Or AnchorStyles.Right
         ' The position is computed from the bar's current width, and the right anchor keeps the
         ' same right margin when the window is resized.
-        lblReloj.Location = New Point(barraTop.Width - MinutosReintento - lblReloj.Width, 6)
+        lblReloj.Location = New Point(barraTop.Width - 10 - lblReloj.Width, 6)
         ' aviso de pendientes (oculto al empezar)
         lnkPendientes.AutoSize = False
         lnkPendientes.Size = New Size(200, 20)
@@ -113,18 +113,18 @@ Partial Public Class Form1
 
         Dim grpTx As New GroupBox
         grpTx.Text = Idioma.Tr("Transmision")
-        grpTx.Location = New Point(MinutosReintento, 0)
+        grpTx.Location = New Point(10, 0)
         grpTx.Size = New Size(300, 232)
         repTx.Controls.Add(grpTx)
-        lblMensaje = Etiqueta(grpTx, Idioma.Tr("Mensaje (Enter = cambiarlo)"), MinutosReintento, 20)
-        txtMensaje.Location = New Point(MinutosReintento, 38)
+        lblMensaje = Etiqueta(grpTx, Idioma.Tr("Mensaje (Enter = cambiarlo)"), 10, 20)
+        txtMensaje.Location = New Point(10, 38)
         txtMensaje.Width = 280
         ' siempre en mayúsculas
         txtMensaje.CharacterCasing = CharacterCasing.Upper
         txtMensaje.Font = New Font("Consolas", 10)
         txtMensaje.Text = "CQ X1ABC EK70"
         grpTx.Controls.Add(txtMensaje)
-        Etiqueta(grpTx, "TX", MinutosReintento, 72)
+        Etiqueta(grpTx, "TX", 10, 72)
         numFrecTx.Location = New Point(34, 69)
         numFrecTx.Width = 62
         numFrecTx.Minimum = 200
@@ -144,7 +144,7 @@ Partial Public Class Form1
         chkPar.AutoSize = False
         chkPar.Width = 140
         chkPar.Checked = True
-        chkPar.Location = New Point(MinutosReintento, 100)
+        chkPar.Location = New Point(10, 100)
         grpTx.Controls.Add(chkPar)
         btnTune.Text = "Tune"
         btnTune.Location = New Point(160, 97)
@@ -154,11 +154,11 @@ Partial Public Class Form1
         ayTune.SetToolTip(btnTune, Idioma.Tr("Transmite un tono continuo en la frecuencia TX para ajustar la potencia, el ALC o el acoplador de antena. Clic otra vez para detenerlo (se apaga solo a los {0} s).", MaxTuneSeg))
         btnTx.Text = Idioma.Tr("Transmitir")
         btnTx.Font = New Font(Font.FontFamily, 11, FontStyle.Bold)
-        btnTx.Location = New Point(MinutosReintento, 128)
+        btnTx.Location = New Point(10, 128)
         btnTx.Size = New Size(280, 36)
         grpTx.Controls.Add(btnTx)
         btnCQ.Text = Idioma.Tr("Llamar CQ")
-        btnCQ.Location = New Point(MinutosReintento, 170)
+        btnCQ.Location = New Point(10, 170)
         btnCQ.Size = New Size(89, 26)
         grpTx.Controls.Add(btnCQ)
         btnLog.Text = Idioma.Tr("Log QSO")
@@ -171,7 +171,7 @@ Partial Public Class Form1
         grpTx.Controls.Add(btnReset)
         Dim ayReset As New ToolTip()
         ayReset.SetToolTip(btnReset, Idioma.Tr("Abandona el QSO actual, deja de transmitir y pone tu CQ en el mensaje (sin transmitir: presiona Transmitir o Llamar CQ cuando quieras)."))
-        Etiqueta(grpTx, Idioma.Tr("Nivel"), MinutosReintento, 206)
+        Etiqueta(grpTx, Idioma.Tr("Nivel"), 10, 206)
         trkTx.AutoSize = False
         trkTx.Location = New Point(46, 202)
         trkTx.Size = New Size(150, 24)
@@ -187,11 +187,11 @@ Partial Public Class Form1
 
         ' ===== panel QSO =====
         grpQso = New GroupBox With {.Text = "QSO",
-                                    .Location = New Point(MinutosReintento, grpTx.Bottom + 8),
+                                    .Location = New Point(10, grpTx.Bottom + 8),
                                     .Size = New Size(300, 160)}
         repTx.Controls.Add(grpQso)
         lblQso.AutoSize = False
-        lblQso.Location = New Point(MinutosReintento, 20)
+        lblQso.Location = New Point(10, 20)
         lblQso.Size = New Size(280, 40)
         lblQso.Font = New Font(Font.FontFamily, 10, FontStyle.Bold)
         lblQso.ForeColor = Color.DarkRed
@@ -200,7 +200,7 @@ Partial Public Class Form1
         chkAutoSeq.Text = "Auto Seq"
         chkAutoSeq.AutoSize = True
         chkAutoSeq.Checked = True
-        chkAutoSeq.Location = New Point(MinutosReintento, 62)
+        chkAutoSeq.Location = New Point(10, 62)
         grpQso.Controls.Add(chkAutoSeq)
 
         ' ===== cola y macros (las macros empiezan ocultas) =====
@@ -212,7 +212,7 @@ Partial Public Class Form1
         Dim ayCola As New ToolTip()
         ayCola.SetToolTip(chkCola, Idioma.Tr("Al terminar un QSO: contestar a la siguiente estacion que te llamo, o volver a llamar CQ si nadie espera."))
         CargarMacros()
-        pnlMacros.Location = New Point(MinutosReintento, 58)
+        pnlMacros.Location = New Point(10, 58)
         pnlMacros.Size = New Size(280, 116)
         pnlMacros.Visible = False
         grpQso.Controls.Add(pnlMacros)
@@ -239,7 +239,7 @@ Partial Public Class Form1
         numAutoCq.Minimum = 3
         numAutoCq.Maximum = 120
         numAutoCq.Width = 44
-        numAutoCq.Location = New Point(chkAutoCq.Right + 2, MaxTuneSeg)
+        numAutoCq.Location = New Point(chkAutoCq.Right + 2, 60)
         pnlMacros.Controls.Add(numAutoCq)
         Dim etiAutoCqSeg = Etiqueta(pnlMacros, "s", numAutoCq.Right + 2, 63)
         ayudaMacros.SetToolTip(chkAutoCq, Idioma.Tr("Repite F1 dejando ese tiempo de escucha entre llamadas, hasta que alguien te conteste o presiones Esc."))
@@ -282,14 +282,14 @@ Partial Public Class Form1
         KeyPreview = True
 
         lblTx.AutoSize = False
-        lblTx.Location = New Point(MinutosReintento, 90)
+        lblTx.Location = New Point(10, 90)
         lblTx.Size = New Size(280, 62)
         lblTx.Text = Idioma.Tr("Doble clic en un mensaje para contestar.")
         grpQso.Controls.Add(lblTx)
 
         ' ayuda de colores (debajo del grupo QSO)
         lblAyudaColores = New Label With {.AutoSize = False,
-                                          .Location = New Point(MinutosReintento, grpQso.Bottom + 8),
+                                          .Location = New Point(10, grpQso.Bottom + 8),
                                           .Size = New Size(300, 130),
                                           .ForeColor = Color.DimGray,
                                           .Text = Idioma.Tr("AYUDA_COLORES")}
