@@ -12,14 +12,6 @@ using System.Windows.Interop;
 using System.Windows.Media;
 using DalbeTor.Browser;
 using DalbeTor.Services;
-using WpfApp = System.Windows.Application;
-using WpfKeyEventArgs = System.Windows.Input.KeyEventArgs;
-using WpfMessageBox = System.Windows.MessageBox;
-using WpfMessageBoxImage = System.Windows.MessageBoxImage;
-using WpfMessageBoxResult = System.Windows.MessageBoxResult;
-using WpfWindow = System.Windows.Window;
-using WpfApplication = System.Windows.Application;
-using WpfPoint = System.Windows.Point;
 
 namespace DalbeTor;
 
@@ -533,7 +525,7 @@ public partial class MainWindow : Window
 
                 // The window list is copied first because closing a window changes
                 // Application.Windows while it is being enumerated.
-                foreach (Window item in WpfApplication.Current.Windows.OfType<Window>().ToList())
+                foreach (Window item in Application.Current.Windows.OfType<Window>().ToList())
                 {
                     item.Close();
                 }
@@ -711,7 +703,7 @@ public partial class MainWindow : Window
                 return;
             }
 
-            foreach (Window item in WpfApplication.Current.Windows.OfType<Window>().ToList())
+            foreach (Window item in Application.Current.Windows.OfType<Window>().ToList())
             {
                 item.Close();
             }

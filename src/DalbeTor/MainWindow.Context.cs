@@ -15,25 +15,6 @@ using System.Windows.Media.Animation;
 using Microsoft.Win32;
 using Microsoft.Web.WebView2.Core;
 using DalbeTor.Services;
-using WpfButton = System.Windows.Controls.Button;
-using WpfComboBox = System.Windows.Controls.ComboBox;
-using WpfTextBox = System.Windows.Controls.TextBox;
-using WpfColor = System.Windows.Media.Color;
-using WpfPoint = System.Windows.Point;
-using WpfMessageBox = System.Windows.MessageBox;
-using WpfClipboard = System.Windows.Clipboard;
-using WpfOrientation = System.Windows.Controls.Orientation;
-using WpfApplication = System.Windows.Application;
-using WpfBrushes = System.Windows.Media.Brushes;
-using WpfKeyEventArgs = System.Windows.Input.KeyEventArgs;
-using WpfButtonBase = System.Windows.Controls.Primitives.ButtonBase;
-using WpfMouseEventArgs = System.Windows.Input.MouseEventArgs;
-using WforPoint = System.Drawing.Point;
-using WforSize = System.Drawing.Size;
-using WfoRect = System.Windows.Rect;
-using WfoBounds = System.Drawing.Rectangle;
-using WfoColor = System.Drawing.Color;
-using DrawingRectangle = System.Drawing.Rectangle;
 
 namespace DalbeTor;
 
