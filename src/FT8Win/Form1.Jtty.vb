@@ -34,7 +34,7 @@ Partial Public Class Form1
     'Llamar a una estacion con el CQ, o responder con el intercambio, segun toque
     Private Sub EnviarMacro(indice As Integer, Optional automatico As Boolean = False)
         ' Only JTTY mode and indexes 0..15, the 16 macros, are accepted.
-        If Not modoJtty OrElse indice < 0 OrElse indice >= 16 Then Exit Sub
+        If Not modoJtty OrElse indice < 0 OrElse indice >= NumMacros Then Exit Sub
         Dim raw = If(macroTexto(indice), "")
         If raw.Trim = "" Then Exit Sub
         ' %H needs a station, so dxCall must be set first.
@@ -87,9 +87,9 @@ Partial Public Class Form1
         If espera > 0 Then
             AvisoJtty(Idioma.Tr("CQ automatico: siguiente llamada en {0} s (Esc para detenerlo)",
                                 CInt(Math.Ceiling(espera))))
-        ElseIf cqAutoHechos >= 30 Then
+        ElseIf cqAutoHechos >= MaxCqAuto Then
             autoCqActivo = False
-            AvisoJtty(Idioma.Tr("CQ automatico detenido despues de {0} llamadas.", 30))
+            AvisoJtty(Idioma.Tr("CQ automatico detenido despues de {0} llamadas.", MaxCqAuto))
         Else
             EnviarMacro(0, True)
         End If
@@ -154,13 +154,13 @@ Partial Public Class Form1
             frm.FormBorderStyle = FormBorderStyle.FixedDialog : frm.StartPosition = FormStartPosition.CenterParent
             frm.MinimizeBox = False : frm.MaximizeBox = False : frm.ShowInTaskbar = False
             frm.AutoScaleMode = AutoScaleMode.None
-            Dim txtNombre(15) As TextBox, txtTexto(15) As TextBox
+            Dim txtNombre(NumMacros - 1) As TextBox, txtTexto(NumMacros - 1) As TextBox
             Dim c As Integer
             frm.Controls.Add(New Label() With {.Text = Idioma.Tr("Tecla"), .AutoSize = True, .Location = New Point(12, 10)})
             frm.Controls.Add(New Label() With {.Text = Idioma.Tr("Nombre"), .AutoSize = True, .Location = New Point(90, 10)})
             frm.Controls.Add(New Label() With {.Text = Idioma.Tr("Texto que se transmite"), .AutoSize = True, .Location = New Point(180, 10)})
             c = 30
-            For i = 0 To 15
+            For i = 0 To NumMacros - 1
                 ' A 10 px gap separates the F keys from the Shift+F keys.
                 If i = 8 Then c += 10
                 frm.Controls.Add(New Label() With {.Text = If(i >= 8, "Shift+", "") & "F" & (i Mod 8 + 1),
@@ -191,7 +191,7 @@ Partial Public Class Form1
                 .Size = New Size(95, 30), .Location = New Point(413, c), .DialogResult = DialogResult.Cancel}
             frm.ClientSize = New Size(520, c + 30 + 14)
             AddHandler btnRestaurar.Click, Sub()
-                                               For i = 0 To 15
+                                               For i = 0 To NumMacros - 1
                                                    txtNombre(i).Text = MacrosPorDefecto()(i)(0) : txtTexto(i).Text = MacrosPorDefecto()(i)(1)
                                                Next
                                                txtIntercambio.Text = IntercambioPorDefecto()
@@ -200,7 +200,7 @@ Partial Public Class Form1
             frm.AcceptButton = btnAceptar : frm.CancelButton = btnCancelar
             ' Cancel leaves the macros and the exchange as they were.
             If frm.ShowDialog(Me) <> DialogResult.OK Then Exit Sub
-            For i = 0 To 15
+            For i = 0 To NumMacros - 1
                 ' Names and texts are stored trimmed and then saved.
                 macroNombre(i) = txtNombre(i).Text.Trim : macroTexto(i) = txtTexto(i).Text.Trim
             Next

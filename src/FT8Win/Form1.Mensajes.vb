@@ -414,7 +414,7 @@ Partial Public Class Form1
         ' We iterate over a copy of the keys, because removing from the dictionary while
         ' enumerating it would throw.
         For Each c In llamadores.Keys.ToList()
-            If llamadores(c).Ciclo < ahora - 4 Then llamadores.Remove(c)
+            If llamadores(c).Ciclo < ahora - CiclosEnCola Then llamadores.Remove(c)
         Next
     End Sub
 
@@ -426,7 +426,7 @@ Partial Public Class Form1
         For Each d In llamadores.Values
             ' Every entry has at least two tokens, because ActualizarCola only adds those.
             Dim indicativo = Tokens(d.Texto)(1)
-            If indicativo = anterior OrElse d.Ciclo < ahora - 4 Then Continue For
+            If indicativo = anterior OrElse d.Ciclo < ahora - CiclosEnCola Then Continue For
             ' The station logged last is not taken again until 10 minutes have passed.
             If indicativo = ultimoRegistrado AndAlso (Date.UtcNow - horaUltimoRegistro).TotalMinutes < 10 Then Continue For
             espera.Add(d)

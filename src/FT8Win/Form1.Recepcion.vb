@@ -104,7 +104,7 @@ Partial Public Class Form1
     Private Sub ActualizarEstacion()
         PskReporter.MiIndicativo = miCallValor
         PskReporter.MiGrid = miGridValor
-        PskReporter.Software = "Seldetec 2.0.2"
+        PskReporter.Software = "Seldetec " & VersionPrograma
         mnuEstacion.Text = Idioma.Tr("Mi estacion") & ":  " & miCallValor & "  (" & miGridValor & ")..."
         Me.Text = TituloPrograma
     End Sub
@@ -404,7 +404,7 @@ Partial Public Class Form1
         Dim seg As Double = (ahora - ciclo * duracion)
         ' Minimum audio before decoding: 6 s for FT4 or 13 s for FT8 at 12000 samples per second,
         ' i.e. 72000 or 156000 samples.
-        Dim totalSamples As Integer = CInt(If(modoFT4, 6, 13) * 12000)
+        Dim totalSamples As Integer = CInt(If(modoFT4, 6, 13) * SampleRate)
         If Not jtty AndAlso Not yaDecodificado AndAlso Not cicloIncompleto AndAlso seg >= SegundoDecodificar AndAlso bufferCiclo.Count >= totalSamples Then
             ' Set before the task starts so that later blocks of the same cycle do not launch a
             ' second decode.
@@ -439,9 +439,9 @@ Partial Public Class Form1
                 buf(i).X = bufferCascada(i) * ventanaFft(i)
                 buf(i).Y = 0
             Next
-            ' Order 12 means a 4096-point transform, so FftN must be 4096 for buf and ventanaFft
-            ' to match.
-            FastFourierTransform.FFT(True, 12, buf)
+            ' The order FftM gives a 2^FftM-point transform, so FftN must be 2^FftM for buf and
+            ' ventanaFft to match.
+            FastFourierTransform.FFT(True, FftM, buf)
             ' Hz por bin = fs / FftN = 2,9296875
             Dim nBins As Integer = FftSalto
             Dim db(nBins - 1) As Single
@@ -472,8 +472,8 @@ Partial Public Class Form1
     ' Clic en la cascada: según "cual" pone la frecuencia de RX (0), la de TX (1)
     ' o las dos a la vez (2).
     Private Sub cascada_ClicFrecuencia(ByVal frecuencia As Single, ByVal cual As Integer) Handles cascada.ClicFrecuencia
-        If cual = 0 OrElse cual = 2 Then PonerFrecRx(frecuencia)
-        If cual = 1 OrElse cual = 2 Then
+        If cual = Cascada.ClicRx OrElse cual = Cascada.ClicAmbos Then PonerFrecRx(frecuencia)
+        If cual = Cascada.ClicTx OrElse cual = Cascada.ClicAmbos Then
             ' Rounded to 10 Hz, e.g. 1234 becomes 1230. The clamp is needed because NumericUpDown
             ' throws when Value is set outside Minimum to Maximum.
             Dim ftx As Decimal = CDec(Math.Round(frecuencia / 10.0) * 10.0)

@@ -154,14 +154,14 @@ Partial Public Class Form1
             ' proximoReintento is moved before the upload starts, so a failed retry waits another
             ' 10 minutes. Retries never overlap a transmission or a running upload.
             If DateTime.UtcNow >= proximoReintento AndAlso Not txEnCurso AndAlso Not subiendoPendientes Then
-                proximoReintento = DateTime.UtcNow.AddMinutes(10)
+                proximoReintento = DateTime.UtcNow.AddMinutes(MinutosReintento)
                 If ContarPendientes() > 0 Then SubirPendientes(True)
             End If
         End If
 
         ' Una prueba de PTT que se queda abierta demasiado: avisa y cierra el puerto.
-        If pruebaPttActiva AndAlso (DateTime.UtcNow - inicioPruebaPtt).TotalSeconds > 30 Then
-            TerminarPruebaPtt(Idioma.Tr("Prueba de PTT terminada (maximo {0} s)", 30))
+        If pruebaPttActiva AndAlso (DateTime.UtcNow - inicioPruebaPtt).TotalSeconds > MaxPruebaPttSeg Then
+            TerminarPruebaPtt(Idioma.Tr("Prueba de PTT terminada (maximo {0} s)", MaxPruebaPttSeg))
         End If
 
         ' Tune que se queda solo: avisa y se apaga.
@@ -202,10 +202,10 @@ Partial Public Class Form1
             End If
 
             If ciclo >= 0 Then
-                ' The check comes before the increment, so at most 12 cycles go out per armed
-                ' message.
-                If transmisionesHechas >= 12 Then
-                    DesarmarTx(Idioma.Tr("Detenido por vigilancia ({0} transmisiones del mismo mensaje)", 12))
+                ' The check comes before the increment, so at most MaxTransmisiones cycles go out per
+                ' armed message.
+                If transmisionesHechas >= MaxTransmisiones Then
+                    DesarmarTx(Idioma.Tr("Detenido por vigilancia ({0} transmisiones del mismo mensaje)", MaxTransmisiones))
                     Return
                 End If
 
@@ -610,7 +610,7 @@ Partial Public Class Form1
 
     Private Sub CargarMacros()
         ' Sixteen macros form two banks of 8.
-        For i = 0 To 15
+        For i = 0 To NumMacros - 1
             ' Defaults are set first, so a failed registry read leaves the default.
             macroNombre(i) = MacroNombreDef(i)
             macroTexto(i) = MacroTextoDef(i)
@@ -628,7 +628,7 @@ Partial Public Class Form1
 
     Private Sub GuardarMacros()
         Try
-            For i = 0 To 15
+            For i = 0 To NumMacros - 1
                 SaveSetting("Seldetec", "Macros", "N" & i, macroNombre(i))
                 SaveSetting("Seldetec", "Macros", "T" & i, macroTexto(i))
             Next
