@@ -198,7 +198,7 @@ public partial class MainWindow : Window
 
         internal Geometry Icon(string key)
         {
-            return (Geometry)window.FindResource((object)key);
+            return (Geometry)window.FindResource(key);
         }
 
         internal void Add(string title, string sub, string iconKey, Action a, string badge = "")

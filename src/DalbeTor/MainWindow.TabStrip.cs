@@ -33,7 +33,7 @@ public partial class MainWindow : Window
             Height = 32,
             Margin = new Thickness(2, 8, 2, 0),
             CornerRadius = new CornerRadius(9),
-            Background = new SolidColorBrush(Color.FromArgb((byte)34, 255, 255, 255)),
+            Background = new SolidColorBrush(Color.FromArgb(34, 255, 255, 255)),
             Cursor = Cursors.Hand,
             Tag = tab
         };
@@ -135,7 +135,7 @@ public partial class MainWindow : Window
             }
         };
         ((Path)close.Child).SetResourceReference(Shape.StrokeProperty, "MutedBrush");
-        close.MouseEnter += (_, _) => close.Background = new SolidColorBrush(Color.FromArgb((byte)42, 0, 0, 0));
+        close.MouseEnter += (_, _) => close.Background = new SolidColorBrush(Color.FromArgb(42, 0, 0, 0));
         close.MouseLeave += (_, _) => close.Background = Brushes.Transparent;
         close.MouseLeftButtonDown += (_, e) =>
         {
@@ -257,7 +257,7 @@ public partial class MainWindow : Window
             // a faint dark wash on the light theme.
             border.Background = IsDarkTheme()
                 ? new SolidColorBrush(AccentSurface(0.13, 61))
-                : new SolidColorBrush(Color.FromArgb((byte)30, (byte)18, (byte)24, (byte)20));
+                : new SolidColorBrush(Color.FromArgb(30, 18, 24, 20));
         };
         // Leaving the header restores the active or resting look instead of one fixed color, so
         // hovering never overwrites the active style.
@@ -452,7 +452,7 @@ public partial class MainWindow : Window
             if (dark)
             {
                 var tint = BlendToward(AccentSurface(0.16, 255), System.Windows.Media.Colors.White, 0.22);
-                border.Background = new SolidColorBrush(Color.FromArgb((byte)234, tint.R, tint.G, tint.B));
+                border.Background = new SolidColorBrush(Color.FromArgb(234, tint.R, tint.G, tint.B));
             }
             else
             {
@@ -466,7 +466,7 @@ public partial class MainWindow : Window
             // Resting tabs are a faint flat pill without a border.
             border.Background = dark
                 ? new SolidColorBrush(AccentSurface(0.10, 42))
-                : new SolidColorBrush(Color.FromArgb((byte)20, 18, 24, 20));
+                : new SolidColorBrush(Color.FromArgb(20, 18, 24, 20));
             border.BorderBrush = Brushes.Transparent;
             border.BorderThickness = new Thickness(0);
         }
