@@ -7,7 +7,6 @@ Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
     'Barra de nivel del canal de recepcion
-    Private barraNivel As BarraNivel
     'Menu de salidas de audio
     'Si hay una prueba de PTT teclada ahora mismo
     'Control del tono de audio que genera FT8
@@ -22,8 +21,6 @@ Partial Public Class Form1
     'Frecuencia tal cual la tiene la maquina para restaurarla al llevar el VFO
     'Generador de tono para sintonizar (Tune)
     'Datos de la estacion con la que se trabaja, para los %H %L del JTTY
-
-    Private WithEvents cascada As Cascada
 
     Private Sub AvisoJtty(texto As String)
         lblTx.ForeColor = SystemColors.ControlText

@@ -10,10 +10,10 @@ Partial Public Class Form1
     Inherits Form
 
     Private WithEvents btnEscuchar As New Button
-    Private ctlBarraNivel As New BarraNivel
+    Private barraNivel As New BarraNivel
     Private lblReloj As New Label
     Private lblFrecRx As New Label
-    Private WithEvents ctlCascada As New Cascada
+    Private WithEvents cascada As New Cascada
     Private frecRx As Single = 1500
     ''' <summary>
     ''' FftM must stay log2(FftN), so 12 goes with 4096. At 12000 Hz a 4096-sample window spans
@@ -276,7 +276,6 @@ Partial Public Class Form1
     Private Shared ReadOnly PatronIndicativo As New Regex("^([A-Z0-9]{1,4}/)?[A-Z0-9]{1,3}[0-9][A-Z]{1,4}(/[A-Z0-9]{1,4})?$")
 
     Public Sub New()
-        barraNivel = ctlBarraNivel : cascada = ctlCascada
         InitializeComponent()
     End Sub
 
