@@ -478,7 +478,7 @@ public partial class MainWindow : Window
                 await window.Dispatcher.InvokeAsync(delegate
                 {
                     window.BroadcastUpdateAvailable();
-                    string payload = System.Text.Json.JsonSerializer.Serialize(new
+                    string payload = JsonSerializer.Serialize(new
                     {
                         action = "update.available",
                         data = window.UpdateStatusPayload(),
@@ -516,7 +516,7 @@ public partial class MainWindow : Window
             {
                 if (!ok)
                 {
-                    window.PostToTab(tab, System.Text.Json.JsonSerializer.Serialize(new
+                    window.PostToTab(tab, JsonSerializer.Serialize(new
                     {
                         action = "update.failed"
                     }));
@@ -543,7 +543,7 @@ public partial class MainWindow : Window
             {
                 await window.Dispatcher.InvokeAsync(delegate
                 {
-                    window.PostToTab(tab, System.Text.Json.JsonSerializer.Serialize(new
+                    window.PostToTab(tab, JsonSerializer.Serialize(new
                     {
                         action = "trending.data",
                         data = items
@@ -578,7 +578,7 @@ public partial class MainWindow : Window
 
         internal void PostTrending()
         {
-            parent.window.PostToTab(parent.tab, System.Text.Json.JsonSerializer.Serialize(new
+            parent.window.PostToTab(parent.tab, JsonSerializer.Serialize(new
             {
                 action = "trending.data",
                 data = items
@@ -601,7 +601,7 @@ public partial class MainWindow : Window
             {
                 await parent.parent.window.Dispatcher.InvokeAsync(delegate
                 {
-                    parent.parent.window.PostToTab(parent.parent.tab, System.Text.Json.JsonSerializer.Serialize(new
+                    parent.parent.window.PostToTab(parent.parent.tab, JsonSerializer.Serialize(new
                     {
                         action = "news.data",
                         data = snap
@@ -622,7 +622,7 @@ public partial class MainWindow : Window
 
         internal void PostNews()
         {
-            parent.parent.parent.window.PostToTab(parent.parent.parent.tab, System.Text.Json.JsonSerializer.Serialize(new
+            parent.parent.parent.window.PostToTab(parent.parent.parent.tab, JsonSerializer.Serialize(new
             {
                 action = "news.data",
                 data = snap
@@ -647,7 +647,7 @@ public partial class MainWindow : Window
                 {
                     // The reply echoes the outcome fields so the page can show either the added
                     // source name and language or the error.
-                    parent.parent.window.PostToTab(parent.parent.tab, System.Text.Json.JsonSerializer.Serialize(new
+                    parent.parent.window.PostToTab(parent.parent.tab, JsonSerializer.Serialize(new
                     {
                         action = "news.added",
                         ok = r.Ok,
@@ -671,7 +671,7 @@ public partial class MainWindow : Window
 
         internal void PostResult()
         {
-            parent.parent.parent.window.PostToTab(parent.parent.parent.tab, System.Text.Json.JsonSerializer.Serialize(new
+            parent.parent.parent.window.PostToTab(parent.parent.parent.tab, JsonSerializer.Serialize(new
             {
                 action = "news.added",
                 ok = r.Ok,
@@ -696,7 +696,7 @@ public partial class MainWindow : Window
         {
             if (!ok)
             {
-                parent.window.PostToTab(parent.tab, System.Text.Json.JsonSerializer.Serialize(new
+                parent.window.PostToTab(parent.tab, JsonSerializer.Serialize(new
                 {
                     action = "update.failed"
                 }));

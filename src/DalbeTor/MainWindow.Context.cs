@@ -31,11 +31,11 @@ public partial class MainWindow : Window
         {
             // WM_GETMINMAXINFO supplies maximize bounds; setting them to the work area keeps a
             // maximized window from covering the taskbar.
-            var mmi = System.Runtime.InteropServices.Marshal.PtrToStructure<MINMAXINFO>(lParam);
+            var mmi = Marshal.PtrToStructure<MINMAXINFO>(lParam);
             IntPtr hMon = MonitorFromWindow(hwnd, 2u);
             if (hMon != IntPtr.Zero)
             {
-                var mi = new MONITORINFO { cbSize = System.Runtime.InteropServices.Marshal.SizeOf<MONITORINFO>() };
+                var mi = new MONITORINFO { cbSize = Marshal.SizeOf<MONITORINFO>() };
                 if (GetMonitorInfo(hMon, ref mi))
                 {
                     // ptMaxPosition is relative to the monitor's origin, so the offset is work
@@ -47,7 +47,7 @@ public partial class MainWindow : Window
                     mmi.ptMaxSize.Y = Math.Abs(mi.rcWork.Bottom - mi.rcWork.Top);
                     // The edited struct must be written back into lParam, or Windows keeps its own
                     // maximize bounds.
-                    System.Runtime.InteropServices.Marshal.StructureToPtr(mmi, lParam, true);
+                    Marshal.StructureToPtr(mmi, lParam, true);
                     handled = true;
                 }
             }
@@ -116,7 +116,7 @@ public partial class MainWindow : Window
             IntPtr hMon = MonitorFromWindow(hwnd, 2u);
             if (hMon != IntPtr.Zero)
             {
-                var mi = new MONITORINFO { cbSize = System.Runtime.InteropServices.Marshal.SizeOf<MONITORINFO>() };
+                var mi = new MONITORINFO { cbSize = Marshal.SizeOf<MONITORINFO>() };
                 if (GetMonitorInfo(hMon, ref mi))
                 {
                     // The monitor's work area is in physical pixels; the window's bounds are in DIPs.

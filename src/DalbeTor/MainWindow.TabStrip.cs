@@ -451,7 +451,7 @@ public partial class MainWindow : Window
             // tint blended toward white, on the light theme plain white.
             if (dark)
             {
-                var tint = BlendToward(AccentSurface(0.16, 255), System.Windows.Media.Colors.White, 0.22);
+                var tint = BlendToward(AccentSurface(0.16, 255), Colors.White, 0.22);
                 border.Background = new SolidColorBrush(Color.FromArgb(234, tint.R, tint.G, tint.B));
             }
             else
@@ -502,7 +502,7 @@ public partial class MainWindow : Window
         // Re-apply the rounded window shape to the new view region once it's
         // been added to the visual tree — so switching tabs never renders the
         // page into the (on Windows 11) rounded corners.
-        Dispatcher.BeginInvoke(System.Windows.Threading.DispatcherPriority.Background,
+        Dispatcher.BeginInvoke(DispatcherPriority.Background,
             (Action)ApplyActiveViewRegion);
 
         tab.ResumeAsync();

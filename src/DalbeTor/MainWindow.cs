@@ -125,7 +125,7 @@ public partial class MainWindow
 
     // ---------- Telriro account (SSO cookie read/clear) ----------
     // Logs whether the dravavia_sso_token cookie can be read via CookieManager. Changes nothing.
-    private async System.Threading.Tasks.Task ProbeAccountAsync()
+    private async Task ProbeAccountAsync()
     {
         string? token = null;
         try { token = await ReadSsoTokenAsync(); }
@@ -135,7 +135,7 @@ public partial class MainWindow
 
     // account_get reads the dravavia_sso_token HttpOnly cookie and the WordPress login cookies via
     // CookieManager, resolves the account from them, and posts account.data back to the asking tab.
-    private async System.Threading.Tasks.Task HandleAccountGetAsync(Browser.BrowserTab tab)
+    private async Task HandleAccountGetAsync(Browser.BrowserTab tab)
     {
         string? token = null;
         List<(string name, string value)>? wpCookies = null;
@@ -143,7 +143,7 @@ public partial class MainWindow
         try { wpCookies = await ReadWpCookiesAsync(); } catch { }
 
         TelriroAccountInfo? acc = null;
-        try { acc = await System.Threading.Tasks.Task.Run(() => TelriroAccount.FromCookieAsync(token, wpCookies)); }
+        try { acc = await Task.Run(() => TelriroAccount.FromCookieAsync(token, wpCookies)); }
         catch (Exception ex) { LogDiag("account.verify: " + ex.Message); }
         try { LogDiag(acc == null ? "account: no session" : "account: " + acc.Email); } catch { }
 
@@ -152,17 +152,17 @@ public partial class MainWindow
 
     // account_logout ends the account session and clears the local SSO cookie, then
     // broadcasts account.changed so the site drops its persona.
-    private async System.Threading.Tasks.Task HandleAccountLogoutAsync(Browser.BrowserTab tab)
+    private async Task HandleAccountLogoutAsync(Browser.BrowserTab tab)
     {
         string? token = null;
         try { token = await ReadSsoTokenAsync(); } catch { }
-        try { await System.Threading.Tasks.Task.Run(() => TelriroAccount.LogoutAsync(token)); } catch { }
+        try { await Task.Run(() => TelriroAccount.LogoutAsync(token)); } catch { }
         try { await ClearSsoCookieAsync(); } catch { }
         try { await Dispatcher.InvokeAsync(() => { PostToTab(tab, AccountDataJson()); BroadcastToPages(AccountChangedJson()); }); } catch { }
     }
 
     // Finds whichever open tab holds the (HttpOnly) dravavia_sso_token cookie and returns its value.
-    private async System.Threading.Tasks.Task<string?> ReadSsoTokenAsync()
+    private async Task<string?> ReadSsoTokenAsync()
     {
         var hosts = new[] { "https://www.telriro.example", "https://telriro.example" };
         foreach (var t in _tabs)
@@ -184,7 +184,7 @@ public partial class MainWindow
 
     // Reads WordPress's wordpress_logged_in_<hash> cookies from any open Telriro tab —
     // the <hash> can't be assumed, so enumerate cookies.
-    private async System.Threading.Tasks.Task<List<(string name, string value)>?> ReadWpCookiesAsync()
+    private async Task<List<(string name, string value)>?> ReadWpCookiesAsync()
     {
         var hosts = new[] { "https://www.telriro.example", "https://telriro.example" };
         var found = new List<(string, string)>();
@@ -208,7 +208,7 @@ public partial class MainWindow
     }
 
     // Deletes the dravavia_sso_token cookie on the Telriro host(s) so the local session ends.
-    private async System.Threading.Tasks.Task ClearSsoCookieAsync()
+    private async Task ClearSsoCookieAsync()
     {
         var hosts = new[] { "https://www.telriro.example", "https://telriro.example" };
         foreach (var t in _tabs)
@@ -234,10 +234,10 @@ public partial class MainWindow
     }
 
     private static string AccountDataJson()
-        => System.Text.Json.JsonSerializer.Serialize(new { type = "account.data", account = AccountPublic() });
+        => JsonSerializer.Serialize(new { type = "account.data", account = AccountPublic() });
 
     private static string AccountChangedJson()
-        => System.Text.Json.JsonSerializer.Serialize(new { type = "account.changed", account = AccountPublic() });
+        => JsonSerializer.Serialize(new { type = "account.changed", account = AccountPublic() });
 
     private static object? AccountPublic()
     {

@@ -43,7 +43,7 @@ public partial class MainWindow : Window
             if (tab != _activeTab) return;
             _loading = true;
             LoadingOverlay.Visibility = Visibility.Visible;
-            ReloadGlyph.Data = (System.Windows.Media.Geometry)FindResource("ic_stop");
+            ReloadGlyph.Data = (Geometry)FindResource("ic_stop");
         });
 
         cwv.ContextMenuRequested += (_, e) =>
@@ -74,7 +74,7 @@ public partial class MainWindow : Window
                 {
                     _loading = false;
                     LoadingOverlay.Visibility = Visibility.Collapsed;
-                    ReloadGlyph.Data = (System.Windows.Media.Geometry)FindResource("ic_reload");
+                    ReloadGlyph.Data = (Geometry)FindResource("ic_reload");
                 }
                 UpdateNavState();
                 if (e.IsSuccess)
