@@ -212,10 +212,10 @@ Public Class Cascada
         End Using
 
         ' Marcadores arriba del buffer: TX (rojo) y RX (verde).
-        Dim w2 = Width
+        Dim ancho = Width
         ' The width is at least 2 px. Example: 50 Hz over 2800 Hz at 700 px is 12 px.
-        Dim anchoMarca = Math.Max(2, CInt(AnchoTxHz / anchoRango * w2))
-        Dim pRx = CInt((frecRxValor - FMin) / anchoRango * w2)
+        Dim anchoMarca = Math.Max(2, CInt(AnchoTxHz / anchoRango * ancho))
+        Dim pRx = CInt((frecRxValor - FMin) / anchoRango * ancho)
         Using b = New SolidBrush(Color.LimeGreen)
             g.FillRectangle(b, pRx, 0, anchoMarca, 5)
         End Using
@@ -223,7 +223,7 @@ Public Class Cascada
             g.DrawLine(linea, pRx, AltoEscala, pRx, Height)
         End Using
 
-        Dim pTx = CInt((frecTxValor - FMin) / anchoRango * w2)
+        Dim pTx = CInt((frecTxValor - FMin) / anchoRango * ancho)
         Using b = New SolidBrush(Color.Red)
             ' TX is drawn at y 13 to 17 and RX at y 0 to 4, so both stay visible at the same
             ' frequency.

@@ -298,8 +298,8 @@ Partial Public Class Form1
         lstMensajes.TopIndex = Math.Max(0, lstMensajes.Items.Count - 1)
         ' The output is copied now, so the background thread keeps the device chosen at the start
         ' even if salidaSel later changes.
-        Dim puerto = salidaSel
-        Task.Run(Sub() TransmitirJttyFondo(onda, desp, puerto))
+        Dim dispositivo = salidaSel
+        Task.Run(Sub() TransmitirJttyFondo(onda, desp, dispositivo))
         Return True
     End Function
 
@@ -318,8 +318,8 @@ Partial Public Class Form1
             Dim origen = New MuestrasFijas(onda, SampleRate, 0.9F)
             ' The 12000 Hz wave is resampled to 48000 Hz, four output samples for each input
             ' sample.
-            Dim eq = New NAudio.Wave.SampleProviders.WdlResamplingSampleProvider(origen, SampleRateTx)
-            Dim volumen = New NAudio.Wave.SampleProviders.VolumeSampleProvider(eq) With {.Volume = volumenTx}
+            Dim remuestreo = New NAudio.Wave.SampleProviders.WdlResamplingSampleProvider(origen, SampleRateTx)
+            Dim volumen = New NAudio.Wave.SampleProviders.VolumeSampleProvider(remuestreo) With {.Volume = volumenTx}
             volumenEnCurso = volumen
             ' 2400 samples at 48000 Hz give one level reading every 50 ms.
             Dim medidor = New NAudio.Wave.SampleProviders.MeteringSampleProvider(volumen, 2400)

@@ -44,16 +44,16 @@ Partial Public Class Form1
         Dim ruta = Paises.BuscarArchivo(True)
         ' The list of logs is built here, before the task starts, so the background work only
         ' reads it.
-        Dim lógs As New List(Of String) From {RutaLog()}
-        If My.Settings.LogColores <> "" Then lógs.Add(My.Settings.LogColores)
+        Dim logs As New List(Of String) From {RutaLog()}
+        If My.Settings.LogColores <> "" Then logs.Add(My.Settings.LogColores)
         Task.Run(Sub()
-                     For Each archivo In lógs
+                     For Each archivo In logs
                          For Each linea In Paises.LeerLog(archivo)
-                             TrabajadoManual += 1
+                             qsosLeidos += 1
                              Trabajados.Agregar(linea.Emisor, linea.Banda, linea.Grid)
                              Paises.Guardar(linea.Emisor, linea.Pais, ruta)
                          Next
-                         Paises.PaisesColores(archivo)
+                         Paises.ContarPaises(archivo)
                      Next
                  End Sub)
     End Sub
@@ -174,8 +174,8 @@ Partial Public Class Form1
         If t.Length = 0 Then Return texto
         If t(0) = "CQ" Then
             Dim llamador = LlamadorDeCQ(t)
-            Dim glob = If(EsGrid(t(t.Length - 1)), t(t.Length - 1), "")
-            Dim s = Idioma.Tr("llamada general (CQ) de {0}", llamador) & If(glob <> "", ", grid " & glob, "")
+            Dim grid = If(EsGrid(t(t.Length - 1)), t(t.Length - 1), "")
+            Dim s = Idioma.Tr("llamada general (CQ) de {0}", llamador) & If(grid <> "", ", grid " & grid, "")
             ' A CQ with four or more tokens, or three without a grid, carries a modifier in t(1).
             ' For example, "CQ DX K1ABC FN42" gives "DX".
             If t.Length >= 4 OrElse (t.Length = 3 AndAlso Not EsGrid(t(2))) Then

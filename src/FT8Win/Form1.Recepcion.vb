@@ -385,11 +385,11 @@ Partial Public Class Form1
         ' Cada bloque da líneas nuevas a la cascada.
         ActualizarCascada(ciclo)
 
-        Dim jtty As Boolean = modoJtty
+        Dim enJtty As Boolean = modoJtty
 
         ' Modo texto: en vez de esperar al final del ciclo, alimenta la cola
         ' del decodificador en tiempo real.
-        If jtty AndAlso jttyHilo IsNot Nothing AndAlso Not txEnCurso AndAlso Not tuneActivo Then
+        If enJtty AndAlso jttyHilo IsNot Nothing AndAlso Not txEnCurso AndAlso Not tuneActivo Then
             SyncLock jttyCola
                 ' Cap of 720000 samples, which is 60 s at 12000 samples per second. When the cap
                 ' is reached the whole block is dropped, not part of it.
@@ -405,7 +405,7 @@ Partial Public Class Form1
         ' Minimum audio before decoding: 6 s for FT4 or 13 s for FT8 at 12000 samples per second,
         ' i.e. 72000 or 156000 samples.
         Dim totalSamples As Integer = CInt(If(modoFT4, 6, 13) * SampleRate)
-        If Not jtty AndAlso Not yaDecodificado AndAlso Not cicloIncompleto AndAlso seg >= SegundoDecodificar AndAlso bufferCiclo.Count >= totalSamples Then
+        If Not enJtty AndAlso Not yaDecodificado AndAlso Not cicloIncompleto AndAlso seg >= SegundoDecodificar AndAlso bufferCiclo.Count >= totalSamples Then
             ' Set before the task starts so that later blocks of the same cycle do not launch a
             ' second decode.
             yaDecodificado = True
@@ -535,7 +535,7 @@ Partial Public Class Form1
         ' Results reach the UI thread only while the form still exists, so a decode finishing
         ' after close is discarded.
         If Not Me.IsDisposed AndAlso Me.IsHandleCreated Then
-            Me.BeginInvoke(DirectCast(Sub() PresentarResultadosV2(lista, ciclo, ft4), MethodInvoker))
+            Me.BeginInvoke(DirectCast(Sub() PresentarResultados(lista, ciclo, ft4), MethodInvoker))
         End If
     End Sub
 

@@ -3,7 +3,7 @@ Partial Public Class Form1
     Inherits Form
 
     ''' <summary>QSOs leidos de los logs para los colores (lo cuenta CargarColores).</summary>
-    Private TrabajadoManual As Integer = 0
+    Private qsosLeidos As Integer = 0
 
     ' ----- Ciclo decodificado -------------------------------------------------
 
@@ -11,7 +11,7 @@ Partial Public Class Form1
     ''' Muestra en la lista lo decodificado en un ciclo, clasificado por novedad, sigue el QSO
     ''' (Auto Seq y cola) y lo reporta a PSKReporter si esta activado.
     ''' </summary>
-    Private Sub PresentarResultadosV2(lista As List(Of Decodificado), ciclo As Long, ft4 As Boolean)
+    Private Sub PresentarResultados(lista As List(Of Decodificado), ciclo As Long, ft4 As Boolean)
         If lista.Count = 0 Then Return
         Dim bandaActual = Banda(DialMHz())
         ' Si la lista esta al final, sigue al final despues de anotar el ciclo.
@@ -108,7 +108,7 @@ Partial Public Class Form1
             items(4 + i).Enabled = ServicioConfigurado(Servicios(i))
         Next
         items(9).ToolTipText = If(Paises.BuscarArchivo() = "", Idioma.Tr("falta cty.dat: sin paises; ver el manual"),
-            Idioma.Tr("Colores: {0} QSOs en el log, {1} paises trabajados", TrabajadoManual, Paises.PaisesColores(RutaLog())))
+            Idioma.Tr("Colores: {0} QSOs en el log, {1} paises trabajados", qsosLeidos, Paises.ContarPaises(RutaLog())))
     End Sub
 
     ' ----- Lista de mensajes ----------------------------------------------------

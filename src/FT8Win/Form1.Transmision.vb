@@ -225,7 +225,7 @@ Partial Public Class Form1
     ' Transmite el plan actual en el ciclo dado (en un hilo aparte).
     Private Sub TransmitirCiclo(ciclo As Long, periodoTx As Double, dispositivo As Integer)
         Dim inicio = Epoca.AddSeconds(ciclo * periodoTx)
-        Dim paramOk As Boolean = False
+        Dim detenerAlTerminar As Boolean = False
         ' The unshifted dial is captured at the start; the Finally block restores exactly this
         ' value.
         Dim freqBase As Long = dialCatHz   ' frecuencia del VFO sin desplazamiento de split
@@ -320,7 +320,7 @@ Partial Public Class Form1
             ' Mensaje puntual: se detiene solo al transmitirlo, siempre que siga siendo
             ' el plan vigente (si el usuario lo cambio antes de terminar, manda lo nuevo).
             If plan.DetenerDespues AndAlso ReferenceEquals(planActual, plan) Then
-                paramOk = True
+                detenerAlTerminar = True
             End If
         Catch ex As Exception
             ' Una falla del dispositivo de audio (desconectado, en uso...) no debe
@@ -348,9 +348,9 @@ Partial Public Class Form1
                 BeginInvoke(Sub()
                                 TerminarTx()
                                 ' Mensaje puntual transmitido: se detiene, o con "Seguir con cola" pasa al siguiente.
-                                If paramOk AndAlso chkCola.Checked AndAlso txArmado Then
+                                If detenerAlTerminar AndAlso chkCola.Checked AndAlso txArmado Then
                                     FinDeQso()
-                                ElseIf paramOk Then
+                                ElseIf detenerAlTerminar Then
                                     DesarmarTx(Idioma.Tr("Listo"))
                                 End If
                             End Sub)

@@ -119,7 +119,7 @@ Public Module Paises
     End Function
 
     ''' <summary>Cuantos paises distintos hay en un log ADIF.</summary>
-    Public Function PaisesColores(archivo As String) As Integer
+    Public Function ContarPaises(archivo As String) As Integer
         Return LeerLog(archivo).Select(Function(r) If(r.Pais <> "", r.Pais, Buscar(r.Emisor))).
             Where(Function(p) p <> "").Distinct().Count()
     End Function

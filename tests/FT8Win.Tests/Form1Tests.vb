@@ -55,9 +55,9 @@ Public Class Form1Tests
         Assert.That(f.Llamar("PrepararTx", "CQ EA1XYZ IN71", False), [Is].True)
         f.Campo("txArmado") = True
         ' El CQ de otra estacion, o una llamada entre otras dos, no contesta al nuestro: el CQ sigue.
-        f.Llamar("PresentarResultadosV2", Ciclo("CQ DL2AB JO62", "K1ABC F5ABC JN18"), 0L, False)
+        f.Llamar("PresentarResultados", Ciclo("CQ DL2AB JO62", "K1ABC F5ABC JN18"), 0L, False)
         Assert.That(Plan(), [Is].EqualTo("CQ EA1XYZ IN71"))
-        f.Llamar("PresentarResultadosV2", Ciclo("CQ DL2AB JO62", "EA1XYZ K1ABC FN42"), 0L, False)
+        f.Llamar("PresentarResultados", Ciclo("CQ DL2AB JO62", "EA1XYZ K1ABC FN42"), 0L, False)
         Assert.That(Plan(), [Is].EqualTo("K1ABC EA1XYZ -12"))
         Dim lista = CType(f.Campo("lstMensajes"), ListBox)
         Dim decodificados = lista.Items.OfType(Of Decodificado)().ToList()
@@ -66,18 +66,18 @@ Public Class Form1Tests
         ' Otra estacion llama con su reporte: el nuestro es el de su senal, no el que se dio a K1ABC.
         Dim otro = Ciclo("EA1XYZ F5ABC -05")
         otro(0).Snr = -3
-        f.Llamar("PresentarResultadosV2", otro, 0L, False)
+        f.Llamar("PresentarResultados", otro, 0L, False)
         Assert.That(Plan(), [Is].EqualTo("F5ABC EA1XYZ R-03"))
     End Sub
 
     <Test>
     Public Sub ElQsoQueLlegaARR73SeAnotaUnaVez()
         f.Campo("txArmado") = True
-        f.Llamar("PresentarResultadosV2", Ciclo("EA1XYZ K1ABC FN42"), 0L, False)
-        f.Llamar("PresentarResultadosV2", Ciclo("EA1XYZ K1ABC R-05"), 0L, False)
+        f.Llamar("PresentarResultados", Ciclo("EA1XYZ K1ABC FN42"), 0L, False)
+        f.Llamar("PresentarResultados", Ciclo("EA1XYZ K1ABC R-05"), 0L, False)
         Assert.That(Plan(), [Is].EqualTo("K1ABC EA1XYZ RR73"))
         f.Campo("txArmado") = True
-        f.Llamar("PresentarResultadosV2", Ciclo("EA1XYZ K1ABC 73"), 0L, False)
+        f.Llamar("PresentarResultados", Ciclo("EA1XYZ K1ABC 73"), 0L, False)
         Dim log = File.ReadAllText(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Personal), "Seldetec_log.adi"))
         Dim registros = Adif.Registros(log)
         Assert.That(registros.Count, [Is].EqualTo(1))
@@ -90,8 +90,8 @@ Public Class Form1Tests
     Public Sub ConColaAlSalirElRR73SeContestaAlQueEspera()
         CType(f.Campo("chkCola"), CheckBox).Checked = True
         f.Campo("txArmado") = True
-        f.Llamar("PresentarResultadosV2", Ciclo("EA1XYZ DL2AB JO62", "EA1XYZ F5ABC JN18"), 0L, False)
-        f.Llamar("PresentarResultadosV2", Ciclo("EA1XYZ DL2AB R-10"), 0L, False)
+        f.Llamar("PresentarResultados", Ciclo("EA1XYZ DL2AB JO62", "EA1XYZ F5ABC JN18"), 0L, False)
+        f.Llamar("PresentarResultados", Ciclo("EA1XYZ DL2AB R-10"), 0L, False)
         Assert.That(Plan(), [Is].EqualTo("DL2AB EA1XYZ RR73"))
         ' El RR73 sale en un ciclo de 1 s que empieza en el proximo segundo.
         f.Llamar("TransmitirCiclo", CLng(Math.Ceiling((Date.UtcNow - New Date(1970, 1, 1)).TotalSeconds)), 1.0, 0)

@@ -31,7 +31,7 @@ Public Class PaisesTests
         Dim qsos = Paises.LeerLog(ruta)
         Assert.That(qsos.Select(Function(q) q.Emisor & " " & q.Banda & " " & q.Grid & " " & q.Pais),
                     [Is].EqualTo({"K1ABC 20m FN42 ", "DL2ABC 40m  Germany"}))
-        Assert.That(Paises.PaisesColores(ruta), [Is].EqualTo(2))
+        Assert.That(Paises.ContarPaises(ruta), [Is].EqualTo(2))
         Assert.That(Paises.LeerLog(ruta & ".no").Count, [Is].EqualTo(0))
         File.Delete(ruta)
     End Sub
