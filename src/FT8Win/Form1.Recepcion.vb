@@ -423,9 +423,9 @@ Partial Public Class Form1
             ' hence BeginInvoke.
             Dim pico As Integer = CInt(picoNivel * 100)
             picoNivel = 0
-            Me.BeginInvoke(DirectCast(Sub()
-                                          barraNivel.Nivel = pico
-                                      End Sub, MethodInvoker))
+            Me.BeginInvoke(Sub()
+                               barraNivel.Nivel = pico
+                           End Sub)
         End If
     End Sub
 
@@ -465,7 +465,7 @@ Partial Public Class Form1
             hubo = True
         Loop
         If hubo AndAlso Not Me.IsDisposed AndAlso Me.IsHandleCreated Then
-            Me.BeginInvoke(DirectCast(Sub() cascada.Invalidate(), MethodInvoker))
+            Me.BeginInvoke(Sub() cascada.Invalidate())
         End If
     End Sub
 
@@ -535,7 +535,7 @@ Partial Public Class Form1
         ' Results reach the UI thread only while the form still exists, so a decode finishing
         ' after close is discarded.
         If Not Me.IsDisposed AndAlso Me.IsHandleCreated Then
-            Me.BeginInvoke(DirectCast(Sub() PresentarResultados(lista, ciclo, ft4), MethodInvoker))
+            Me.BeginInvoke(Sub() PresentarResultados(lista, ciclo, ft4))
         End If
     End Sub
 
